@@ -1178,45 +1178,45 @@ Partial Public Class BELDataProvider
 #End Region
 
 #Region "IElementsDataProvider Support"
-    Public ReadOnly Property SupportsPublishDataByData As Boolean Implements DOX.Framework.PlugInLib.IElementsDataProvider.SupportsPublishDataByData
+    Public ReadOnly Property SupportsPublishDataByData As Boolean Implements IElementsDataProvider.SupportsPublishDataByData
         Get
             Return False
         End Get
     End Property
 
-    Public ReadOnly Property SupportsPublishDataByDoc As Boolean Implements DOX.Framework.PlugInLib.IElementsDataProvider.SupportsPublishDataByDoc
+    Public ReadOnly Property SupportsPublishDataByDoc As Boolean Implements IElementsDataProvider.SupportsPublishDataByDoc
         Get
             Return True
         End Get
     End Property
 
-    Public ReadOnly Property SupportsPulishAll As Boolean Implements DOX.Framework.PlugInLib.IElementsDataProvider.SupportsPulishAll
+    Public ReadOnly Property SupportsPulishAll As Boolean Implements IElementsDataProvider.SupportsPulishAll
         Get
             Return True
         End Get
     End Property
 
-    Public ReadOnly Property SupportsPulishAllProjectID As Boolean Implements DOX.Framework.PlugInLib.IElementsDataProvider.SupportsPulishAllProjectID
+    Public ReadOnly Property SupportsPulishAllProjectID As Boolean Implements IElementsDataProvider.SupportsPulishAllProjectID
         Get
             Return True
         End Get
     End Property
 
-    Public ReadOnly Property SupportsQuery As Boolean Implements DOX.Framework.PlugInLib.IElementsDataProvider.SupportsQuery
+    Public ReadOnly Property SupportsQuery As Boolean Implements IElementsDataProvider.SupportsQuery
         Get
             Return False
         End Get
     End Property
 
-    Public Function QueryData(ByVal session As DOX.Framework.PlugInLib.PropertyPublishSession) As Object Implements DOX.Framework.PlugInLib.IElementsDataProvider.QueryData
+    Public Function QueryData(ByVal session As PropertyPublishSession) As Object Implements IElementsDataProvider.QueryData
 
     End Function
 
-    Public Function PublishData(ByVal session As DOX.Framework.PlugInLib.PropertyPublishSession) As Integer Implements DOX.Framework.PlugInLib.IElementsDataProvider.PublishData
+    Public Function PublishData(ByVal session As PropertyPublishSession) As Integer Implements IElementsDataProvider.PublishData
 
     End Function
 
-    Public Function PublishData(ByVal session As DOX.Framework.PlugInLib.PropertyPublishSession, ByVal data As System.Collections.IList) As Integer Implements DOX.Framework.PlugInLib.IElementsDataProvider.PublishData
+    Public Function PublishData(ByVal session As PropertyPublishSession, ByVal data As System.Collections.IList) As Integer Implements IElementsDataProvider.PublishData
 
     End Function
 

@@ -20,7 +20,7 @@ Partial Public Class BELDataProvider
     Public Const SessionDVersList As String = "DVersions"
     Public Const SessionDVersSQL As String = "DVersionsSQL"
 
-    Public ReadOnly Property Name As String Implements DOX.Framework.PlugInLib.IElementsDataProvider.Name
+    Public ReadOnly Property Name As String Implements IElementsDataProvider.Name
         Get
             Return "BELDataProvider"
         End Get
@@ -30,19 +30,19 @@ Partial Public Class BELDataProvider
     ''' PublishAll uses this value to look up the read policy, so changing it changes which
     ''' permissions govern publishing.
     ''' </summary>
-    Public ReadOnly Property ProvidedName As String Implements DOX.Framework.PlugInLib.IElementsDataProvider.ProvidedName
+    Public ReadOnly Property ProvidedName As String Implements IElementsDataProvider.ProvidedName
         Get
             Return ProvNameBestand
         End Get
     End Property
 
-    Public ReadOnly Property ProvidedName2 As String Implements DOX.Framework.PlugInLib.IElementsDataProvider.ProvidedName2
+    Public ReadOnly Property ProvidedName2 As String Implements IElementsDataProvider.ProvidedName2
         Get
             Return String.Empty
         End Get
     End Property
 
-    Public ReadOnly Property ProvidedName3 As String Implements DOX.Framework.PlugInLib.IElementsDataProvider.ProvidedName3
+    Public ReadOnly Property ProvidedName3 As String Implements IElementsDataProvider.ProvidedName3
         Get
             Return String.Empty
         End Get

@@ -146,7 +146,7 @@ Public Class BHFDataProvider
 
                 ' left(rkv_id,14) matches rows whose id starts with one of the selected
                 ' element ids.
-                Dim sql As String = "select * from t_em_energieflaechen a left join t_em_energieflaechen_bereiche b on a.bereichsid = b.autoid where left(rkv_id,14) in (" & session.GesIDsAsIn(True) & ") "
+                Dim sql As String = "select * from t_em_energieflaechen a left join t_em_energieflaechen_bereiche b on a.bereichsid = b.autoid where left(rkv_id,14) in (" & session.GesIDsStr(True) & ") "
                 Dim q = From row As DataRow In session.DS.RunQuery(sql).Rows.Cast(Of Object)()
                         Group By rkvid = row("RKV_Id") Into Group
 

@@ -5,7 +5,7 @@ Imports TORTERIO.Interfaces
 ''' procedures in the BGH schema, called once for each floor ID.
 ''' </summary>
 Public Class BegehungDataProvider
-    Implements TORTERIO.Interfaces.IElementsDataProvider
+    Implements IElementsDataProvider
 
 
     Private Const Address As String = "Begehung"
@@ -13,31 +13,31 @@ Public Class BegehungDataProvider
     Private Const PropertyColorAddress As String = "Eigenschaftenfärbung"
 
 
-    Public ReadOnly Property Name As String Implements TORTERIO.Interfaces.IElementsDataProvider.Name
+    Public ReadOnly Property Name As String Implements IElementsDataProvider.Name
         Get
             Return "BegehungDataProvider"
         End Get
     End Property
 
-    Public ReadOnly Property ProvidedName As String Implements TORTERIO.Interfaces.IElementsDataProvider.ProvidedName
+    Public ReadOnly Property ProvidedName As String Implements IElementsDataProvider.ProvidedName
         Get
             Return String.Empty
         End Get
     End Property
 
-    Public ReadOnly Property ProvidedName2 As String Implements TORTERIO.Interfaces.IElementsDataProvider.ProvidedName2
+    Public ReadOnly Property ProvidedName2 As String Implements IElementsDataProvider.ProvidedName2
         Get
             Return String.Empty
         End Get
     End Property
 
-    Public ReadOnly Property ProvidedName3 As String Implements TORTERIO.Interfaces.IElementsDataProvider.ProvidedName3
+    Public ReadOnly Property ProvidedName3 As String Implements IElementsDataProvider.ProvidedName3
         Get
             Return String.Empty
         End Get
     End Property
 
-    Public Function PublishAll(session As Interfaces.PropertyPublishSession) As Integer Implements TORTERIO.Interfaces.IElementsDataProvider.PublishAll
+    Public Function PublishAll(session As PropertyPublishSession) As Integer Implements IElementsDataProvider.PublishAll
         Try
             Dim listGesId As New Dictionary(Of String, List(Of String))
             Dim listBegehungRundgang As New Dictionary(Of String, String)
@@ -48,7 +48,7 @@ Public Class BegehungDataProvider
             Dim listGes As New List(Of String)
             Dim listGesIds As List(Of String) = session.GesIds
 
-            For Each el As TORTERIO.Interfaces.PlanObject In session.GetAllElements
+            For Each el As PlanObject In session.GetAllElements
                 ' The first 14 characters of an RKVID are taken as the floor ID. Shorter RKVIDs
                 ' add no floor. This list is used only when the session supplies no floor IDs.
                 If el.RKVID <> String.Empty AndAlso el.RKVID.Length >= 14 AndAlso Not listGes.Contains(el.RKVID.Substring(0, 14)) Then listGes.Add(el.RKVID.Substring(0, 14))
@@ -173,43 +173,43 @@ Public Class BegehungDataProvider
         End Try
     End Function
 
-    Public Function PublishData(session As Interfaces.PropertyPublishSession) As Integer Implements TORTERIO.Interfaces.IElementsDataProvider.PublishData
+    Public Function PublishData(session As PropertyPublishSession) As Integer Implements IElementsDataProvider.PublishData
         Throw New NotImplementedException()
     End Function
 
-    Public Function PublishData(session As Interfaces.PropertyPublishSession, data As System.Collections.IList) As Integer Implements TORTERIO.Interfaces.IElementsDataProvider.PublishData
+    Public Function PublishData(session As PropertyPublishSession, data As System.Collections.IList) As Integer Implements IElementsDataProvider.PublishData
         Throw New NotImplementedException()
     End Function
 
-    Public Function QueryData(session As Interfaces.PropertyPublishSession) As Object Implements TORTERIO.Interfaces.IElementsDataProvider.QueryData
+    Public Function QueryData(session As PropertyPublishSession) As Object Implements IElementsDataProvider.QueryData
         Throw New NotImplementedException()
     End Function
 
-    Public ReadOnly Property SupportsPublishDataByData As Boolean Implements TORTERIO.Interfaces.IElementsDataProvider.SupportsPublishDataByData
+    Public ReadOnly Property SupportsPublishDataByData As Boolean Implements IElementsDataProvider.SupportsPublishDataByData
         Get
             Return False
         End Get
     End Property
 
-    Public ReadOnly Property SupportsPublishDataByDoc As Boolean Implements TORTERIO.Interfaces.IElementsDataProvider.SupportsPublishDataByDoc
+    Public ReadOnly Property SupportsPublishDataByDoc As Boolean Implements IElementsDataProvider.SupportsPublishDataByDoc
         Get
             Return False
         End Get
     End Property
 
-    Public ReadOnly Property SupportsPulishAll As Boolean Implements TORTERIO.Interfaces.IElementsDataProvider.SupportsPulishAll
+    Public ReadOnly Property SupportsPulishAll As Boolean Implements IElementsDataProvider.SupportsPulishAll
         Get
             Return True
         End Get
     End Property
 
-    Public ReadOnly Property SupportsQuery As Boolean Implements TORTERIO.Interfaces.IElementsDataProvider.SupportsQuery
+    Public ReadOnly Property SupportsQuery As Boolean Implements IElementsDataProvider.SupportsQuery
         Get
             Return True
         End Get
     End Property
 
-    Public ReadOnly Property SupportsPulishAllProjectID As Boolean Implements TORTERIO.Interfaces.IElementsDataProvider.SupportsPulishAllProjectID
+    Public ReadOnly Property SupportsPulishAllProjectID As Boolean Implements IElementsDataProvider.SupportsPulishAllProjectID
         Get
             Return True
         End Get

@@ -10,7 +10,7 @@ Imports DOX.Framework.Core.ModuleLayers.Best
 ''' RKV_ID, with names prefixed "BEST_".
 ''' </summary>
 Public Class BestDataProvider
-    Implements TORTERIO.BLL.IElementsDataProvider
+    Implements IElementsDataProvider
 
     Private Const Prefix As String = "BEST_"
 

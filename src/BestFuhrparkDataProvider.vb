@@ -7,7 +7,7 @@ Imports DOX.Framework.Core
 ''' each row it gets. Tree rows also get quality and species. No property names carry a prefix.
 ''' </summary>
 Public Class BestFuhrparkDataProvider
-    Implements TORTERIO.BLL.IElementsDataProvider
+    Implements IElementsDataProvider
 
     Public Const ProvidedNameConst As String = "Bestattung"
 

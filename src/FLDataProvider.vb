@@ -142,7 +142,7 @@ Public Class FLDataProvider
         Loop
     End Function
 
-    Public Function PublishAll(ByVal session As TORTERIO.Classes.PropertyPublishSession) As Integer Implements IElementsDataProvider.PublishAll
+    Public Function PublishAll(ByVal session As PropertyPublishSession) As Integer Implements IElementsDataProvider.PublishAll
         Try
             session.LogPublishAll(Me)
             ' Get All Data From All Buildings of curr Project
@@ -170,10 +170,10 @@ Public Class FLDataProvider
         End Try
     End Function
 
-    Function PublishData(ByVal session As TORTERIO.Classes.PropertyPublishSession) As Integer Implements IElementsDataProvider.PublishData
+    Function PublishData(ByVal session As PropertyPublishSession) As Integer Implements IElementsDataProvider.PublishData
     End Function
 
-    Public Function PublishData(ByVal session As TORTERIO.Classes.PropertyPublishSession, ByVal data As System.Collections.IList) As Integer Implements IElementsDataProvider.PublishData
+    Public Function PublishData(ByVal session As PropertyPublishSession, ByVal data As System.Collections.IList) As Integer Implements IElementsDataProvider.PublishData
         Dim s As String
         Dim d As Dictionary(Of String, PropertyValue)
 
@@ -272,7 +272,7 @@ Public Class FLDataProvider
         session.Sink.PublishInformation("Eigenschaftenfärbung", "FLMan", Nothing, Nothing)
     End Function
 
-    Function QueryData(ByVal session As TORTERIO.Classes.PropertyPublishSession) As Object Implements IElementsDataProvider.QueryData
+    Function QueryData(ByVal session As PropertyPublishSession) As Object Implements IElementsDataProvider.QueryData
     End Function
 
     ReadOnly Property SupportsPublishDataByData() As Boolean Implements IElementsDataProvider.SupportsPublishDataByData

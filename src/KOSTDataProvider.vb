@@ -23,25 +23,25 @@ Public Class KOSTDataProvider
     Public Const ProvidedNameEdit As String = ProvidedNameConst + "_Bearbeiten"
 
 
-    Public ReadOnly Property Name() As String Implements TORTERIO.Server.Interface.IElementsDataProvider.Name
+    Public ReadOnly Property Name() As String Implements IElementsDataProvider.Name
         Get
             Return "KOSTDataProvider"
         End Get
     End Property
 
-    Public ReadOnly Property ProvidedName() As String Implements TORTERIO.Server.Interface.IElementsDataProvider.ProvidedName
+    Public ReadOnly Property ProvidedName() As String Implements IElementsDataProvider.ProvidedName
         Get
             Return ProvidedNameConst
         End Get
     End Property
 
-    Public ReadOnly Property ProvidedName2() As String Implements TORTERIO.Server.Interface.IElementsDataProvider.ProvidedName2
+    Public ReadOnly Property ProvidedName2() As String Implements IElementsDataProvider.ProvidedName2
         Get
             Return String.Empty
         End Get
     End Property
 
-    Public ReadOnly Property ProvidedName3() As String Implements TORTERIO.Server.Interface.IElementsDataProvider.ProvidedName3
+    Public ReadOnly Property ProvidedName3() As String Implements IElementsDataProvider.ProvidedName3
         Get
             Return String.Empty
         End Get
@@ -152,7 +152,7 @@ Public Class KOSTDataProvider
         Return "'" & value.Replace("'", "''") & "'"
     End Function
 
-    Public Function PublishAll(ByVal session As PropertyPublishSession) As Integer Implements TORTERIO.Server.Interface.IElementsDataProvider.PublishAll
+    Public Function PublishAll(ByVal session As PropertyPublishSession) As Integer Implements IElementsDataProvider.PublishAll
 
         Try
             session.LogPublishAll(Me)
@@ -184,11 +184,11 @@ Public Class KOSTDataProvider
 
     End Function
 
-    Public Function PublishData(session As PropertyPublishSession) As Integer Implements TORTERIO.Server.Interface.IElementsDataProvider.PublishData
+    Public Function PublishData(session As PropertyPublishSession) As Integer Implements IElementsDataProvider.PublishData
 
     End Function
 
-    Public Function PublishData(session As PropertyPublishSession, data As System.Collections.IList) As Integer Implements TORTERIO.Server.Interface.IElementsDataProvider.PublishData
+    Public Function PublishData(session As PropertyPublishSession, data As System.Collections.IList) As Integer Implements IElementsDataProvider.PublishData
         Dim state As String = String.Empty
 
 
@@ -319,7 +319,7 @@ Public Class KOSTDataProvider
         End If
     End Function
 
-    Public Function QueryData(session As PropertyPublishSession) As Object Implements TORTERIO.Server.Interface.IElementsDataProvider.QueryData
+    Public Function QueryData(session As PropertyPublishSession) As Object Implements IElementsDataProvider.QueryData
         Return Nothing
     End Function
 
@@ -331,31 +331,31 @@ Public Class KOSTDataProvider
 
         Return Format(Math.Round(value, prec), "N" & prec)
     End Function
-    Public ReadOnly Property SupportsPublishDataByData() As Boolean Implements TORTERIO.Server.Interface.IElementsDataProvider.SupportsPublishDataByData
+    Public ReadOnly Property SupportsPublishDataByData() As Boolean Implements IElementsDataProvider.SupportsPublishDataByData
         Get
             Return False
         End Get
     End Property
 
-    Public ReadOnly Property SupportsPublishDataByDoc() As Boolean Implements TORTERIO.Server.Interface.IElementsDataProvider.SupportsPublishDataByDoc
+    Public ReadOnly Property SupportsPublishDataByDoc() As Boolean Implements IElementsDataProvider.SupportsPublishDataByDoc
         Get
             Return True
         End Get
     End Property
 
-    Public ReadOnly Property SupportsPulishAll() As Boolean Implements TORTERIO.Server.Interface.IElementsDataProvider.SupportsPulishAll
+    Public ReadOnly Property SupportsPulishAll() As Boolean Implements IElementsDataProvider.SupportsPulishAll
         Get
             Return True
         End Get
     End Property
 
-    Public ReadOnly Property SupportsQuery() As Boolean Implements TORTERIO.Server.Interface.IElementsDataProvider.SupportsQuery
+    Public ReadOnly Property SupportsQuery() As Boolean Implements IElementsDataProvider.SupportsQuery
         Get
             Return False
         End Get
     End Property
 
-    Public ReadOnly Property SupportsPulishAllProjectID() As Boolean Implements TORTERIO.Server.Interface.IElementsDataProvider.SupportsPulishAllProjectID
+    Public ReadOnly Property SupportsPulishAllProjectID() As Boolean Implements IElementsDataProvider.SupportsPulishAllProjectID
         Get
             Return True
         End Get
@@ -410,25 +410,25 @@ Public Class MarkupDataProvider
 
     Public Const ProvidedNameConst As String = "Markup"
 
-    Public ReadOnly Property Name() As String Implements TORTERIO.Server.Interface.IElementsDataProvider.Name
+    Public ReadOnly Property Name() As String Implements IElementsDataProvider.Name
         Get
             Return "MarkupDataProvider"
         End Get
     End Property
 
-    Public ReadOnly Property ProvidedName() As String Implements TORTERIO.Server.Interface.IElementsDataProvider.ProvidedName
+    Public ReadOnly Property ProvidedName() As String Implements IElementsDataProvider.ProvidedName
         Get
             Return ProvidedNameConst
         End Get
     End Property
 
-    Public ReadOnly Property ProvidedName2() As String Implements TORTERIO.Server.Interface.IElementsDataProvider.ProvidedName2
+    Public ReadOnly Property ProvidedName2() As String Implements IElementsDataProvider.ProvidedName2
         Get
             Return String.Empty
         End Get
     End Property
 
-    Public ReadOnly Property ProvidedName3() As String Implements TORTERIO.Server.Interface.IElementsDataProvider.ProvidedName3
+    Public ReadOnly Property ProvidedName3() As String Implements IElementsDataProvider.ProvidedName3
         Get
             Return String.Empty
         End Get
@@ -450,15 +450,15 @@ Public Class MarkupDataProvider
 
 
     End Sub
-    Public Function PublishAll(ByVal session As PropertyPublishSession) As Integer Implements TORTERIO.Server.Interface.IElementsDataProvider.PublishAll
+    Public Function PublishAll(ByVal session As PropertyPublishSession) As Integer Implements IElementsDataProvider.PublishAll
 
 
     End Function
-    Public Function PublishData(session As PropertyPublishSession) As Integer Implements TORTERIO.Server.Interface.IElementsDataProvider.PublishData
+    Public Function PublishData(session As PropertyPublishSession) As Integer Implements IElementsDataProvider.PublishData
 
     End Function
 
-    Public Function PublishData(session As PropertyPublishSession, data As System.Collections.IList) As Integer Implements TORTERIO.Server.Interface.IElementsDataProvider.PublishData
+    Public Function PublishData(session As PropertyPublishSession, data As System.Collections.IList) As Integer Implements IElementsDataProvider.PublishData
         Dim RKVid As String
 
         Dim dr As DataRow
@@ -477,34 +477,34 @@ Public Class MarkupDataProvider
 
     End Function
 
-    Public Function QueryData(session As PropertyPublishSession) As Object Implements TORTERIO.Server.Interface.IElementsDataProvider.QueryData
+    Public Function QueryData(session As PropertyPublishSession) As Object Implements IElementsDataProvider.QueryData
         Return Nothing
     End Function
-    Public ReadOnly Property SupportsPublishDataByData() As Boolean Implements TORTERIO.Server.Interface.IElementsDataProvider.SupportsPublishDataByData
+    Public ReadOnly Property SupportsPublishDataByData() As Boolean Implements IElementsDataProvider.SupportsPublishDataByData
         Get
             Return False
         End Get
     End Property
 
-    Public ReadOnly Property SupportsPublishDataByDoc() As Boolean Implements TORTERIO.Server.Interface.IElementsDataProvider.SupportsPublishDataByDoc
+    Public ReadOnly Property SupportsPublishDataByDoc() As Boolean Implements IElementsDataProvider.SupportsPublishDataByDoc
         Get
             Return True
         End Get
     End Property
 
-    Public ReadOnly Property SupportsPulishAll() As Boolean Implements TORTERIO.Server.Interface.IElementsDataProvider.SupportsPulishAll
+    Public ReadOnly Property SupportsPulishAll() As Boolean Implements IElementsDataProvider.SupportsPulishAll
         Get
             Return True
         End Get
     End Property
 
-    Public ReadOnly Property SupportsQuery() As Boolean Implements TORTERIO.Server.Interface.IElementsDataProvider.SupportsQuery
+    Public ReadOnly Property SupportsQuery() As Boolean Implements IElementsDataProvider.SupportsQuery
         Get
             Return False
         End Get
     End Property
 
-    Public ReadOnly Property SupportsPulishAllProjectID() As Boolean Implements TORTERIO.Server.Interface.IElementsDataProvider.SupportsPulishAllProjectID
+    Public ReadOnly Property SupportsPulishAllProjectID() As Boolean Implements IElementsDataProvider.SupportsPulishAllProjectID
         Get
             Return True
         End Get

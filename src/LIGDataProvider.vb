@@ -7,7 +7,7 @@ Imports DOX.Framework.Core
 ''' RKVID, and land-parcel section data for elements of Gewerk 206. Results go to the session sink.
 ''' </summary>
 Public Class LIGDataProvider
-    Implements TORTERIO.Interfaces.IElementsDataProvider
+    Implements IElementsDataProvider
 
     ''' <summary>
     ''' Filled on the first PublishAll and then kept for the life of this instance, so later
@@ -23,31 +23,31 @@ Public Class LIGDataProvider
         TORTERIO.LogHandler.LogDebug(GetType(LIGDataProvider), "LIGDataProvider: Initialisiert")
     End Sub
 
-    Public ReadOnly Property Name As String Implements TORTERIO.Interfaces.IElementsDataProvider.Name
+    Public ReadOnly Property Name As String Implements IElementsDataProvider.Name
         Get
             Return "LIGDataProvider"
         End Get
     End Property
 
-    Public ReadOnly Property ProvidedName As String Implements TORTERIO.Interfaces.IElementsDataProvider.ProvidedName
+    Public ReadOnly Property ProvidedName As String Implements IElementsDataProvider.ProvidedName
         Get
             Return ProvidedNameConst
         End Get
     End Property
 
-    Public ReadOnly Property ProvidedName2 As String Implements TORTERIO.Interfaces.IElementsDataProvider.ProvidedName2
+    Public ReadOnly Property ProvidedName2 As String Implements IElementsDataProvider.ProvidedName2
         Get
             Return String.Empty
         End Get
     End Property
 
-    Public ReadOnly Property ProvidedName3 As String Implements TORTERIO.Interfaces.IElementsDataProvider.ProvidedName3
+    Public ReadOnly Property ProvidedName3 As String Implements IElementsDataProvider.ProvidedName3
         Get
             Return String.Empty
         End Get
     End Property
 
-    Public Function PublishAll(session As Interfaces.PropertyPublishSession) As Integer Implements TORTERIO.Interfaces.IElementsDataProvider.PublishAll
+    Public Function PublishAll(session As PropertyPublishSession) As Integer Implements IElementsDataProvider.PublishAll
         Try
 
             Const delim1 As Char = "-"c
@@ -235,42 +235,42 @@ Public Class LIGDataProvider
 
     End Function
 
-    Public Function PublishData(session As Interfaces.PropertyPublishSession) As Integer Implements TORTERIO.Interfaces.IElementsDataProvider.PublishData
+    Public Function PublishData(session As PropertyPublishSession) As Integer Implements IElementsDataProvider.PublishData
     End Function
 
-    Public Function PublishData(session As Interfaces.PropertyPublishSession, data As System.Collections.IList) As Integer Implements TORTERIO.Interfaces.IElementsDataProvider.PublishData
+    Public Function PublishData(session As PropertyPublishSession, data As System.Collections.IList) As Integer Implements IElementsDataProvider.PublishData
         Throw New NotImplementedException()
     End Function
 
-    Public Function QueryData(session As Interfaces.PropertyPublishSession) As Object Implements TORTERIO.Interfaces.IElementsDataProvider.QueryData
+    Public Function QueryData(session As PropertyPublishSession) As Object Implements IElementsDataProvider.QueryData
         Throw New NotImplementedException()
     End Function
 
-    Public ReadOnly Property SupportsPublishDataByData As Boolean Implements TORTERIO.Interfaces.IElementsDataProvider.SupportsPublishDataByData
+    Public ReadOnly Property SupportsPublishDataByData As Boolean Implements IElementsDataProvider.SupportsPublishDataByData
         Get
             Return False
         End Get
     End Property
 
-    Public ReadOnly Property SupportsPublishDataByDoc As Boolean Implements TORTERIO.Interfaces.IElementsDataProvider.SupportsPublishDataByDoc
+    Public ReadOnly Property SupportsPublishDataByDoc As Boolean Implements IElementsDataProvider.SupportsPublishDataByDoc
         Get
             Return True
         End Get
     End Property
 
-    Public ReadOnly Property SupportsPulishAll As Boolean Implements TORTERIO.Interfaces.IElementsDataProvider.SupportsPulishAll
+    Public ReadOnly Property SupportsPulishAll As Boolean Implements IElementsDataProvider.SupportsPulishAll
         Get
             Return True
         End Get
     End Property
 
-    Public ReadOnly Property SupportsQuery As Boolean Implements TORTERIO.Interfaces.IElementsDataProvider.SupportsQuery
+    Public ReadOnly Property SupportsQuery As Boolean Implements IElementsDataProvider.SupportsQuery
         Get
             Return False
         End Get
     End Property
 
-    Public ReadOnly Property SupportsPulishAllProjectID As Boolean Implements TORTERIO.Interfaces.IElementsDataProvider.SupportsPulishAllProjectID
+    Public ReadOnly Property SupportsPulishAllProjectID As Boolean Implements IElementsDataProvider.SupportsPulishAllProjectID
         Get
             Return True
         End Get

@@ -94,7 +94,7 @@ Public Class PARKDataProvider
                         GesId = "'" & GesId & "'"
                     End If
 
-                    Dim dt As DataTable = RKVView.FMParkplatzLayer.GetPublishAllInfo(session.DS, CInt(GesId), VersionID)
+                    Dim dt As DataTable = RKVView.FMParkplatzLayer.GetPublishAllInfo(session.DS, GesId, VersionID)
 
                     'publishen
                     Me.PublishData(session, dt.Select)

@@ -71,9 +71,7 @@ Public Class PropertyDataDataSink
   ''' </summary>
   ''' <remarks></remarks>
   Public Sub PublishInformation(receiver As String, sender As String, key As String, data As Object)
-    If data IsNot Nothing Then
-      data = DirectCast(data, Object)
-    End If
+    TORTERIO.PlugInLib.PlugInManager.Instance.PublishInformation(receiver, sender, key, data)
   End Sub
 
   ''' <summary>

@@ -1,4 +1,4 @@
-Imports FMVersionLayer
+Imports RKVView.FMVersionLayer
 
 Public Class PropertyPublishVersion
     Public ReadOnly Property ID As Integer
