@@ -17,7 +17,7 @@ Module Program
     ds.ExecuteScript(File.ReadAllText(Path.Combine(AppContext.BaseDirectory, "schema.sql")))
     ds.ExecuteScript(File.ReadAllText(args(0)))
     Dim secProv As New TableSecurityProvider(ds)
-    Dim appSpace As New ApplicationSpace()
+    Dim appSpace As New ApplicationSpace(ds)
     Dim projectId As Integer
     Dim options As PropertyPublishSessionOptions
     If Integer.TryParse(args(1), projectId) Then

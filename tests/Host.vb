@@ -15,7 +15,7 @@ Public Class Host
   Public Sub New(data As String)
     DS.ExecuteScript(File.ReadAllText(Path.Combine(AppContext.BaseDirectory, "schema.sql")))
     DS.ExecuteScript(data)
-    AppSpace = New ApplicationSpace()
+    AppSpace = New ApplicationSpace(DS)
     PlugInManager.Instance.Events.Clear()
   End Sub
 
