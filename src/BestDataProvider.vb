@@ -70,6 +70,27 @@ Public Class BestDataProvider
     ''' </summary>
     Friend Sub PublishAllInternal(session As PropertyPublishSession, Graves As List(Of PlanObject))
         Try
+            If Graves.Count > 0 Then
+                Dim DataTable = GraveRows(session, Graves.Select(Function(Grave) Grave.RKVID).ToList())
+                ' One row per grave, in the order of Graves.
+                For i As Integer = 0 To Graves.Count - 1
+                    DataTable.Rows(i)("ISHGBase") = Graves(i)
+                Next
+
+                ' Select() with no filter returns every row in insertion order.
+                PublishData(session, DataTable.Select())
+            End If
+
+        Catch ex As Exception
+            LogHandler.LogError(GetType(BestDataProvider), ex.ToString(), ex)
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' Builds one row per grave RKVID with its person lists, remaining term and, for trees,
+    ''' quality and species. The ISHGBase column is left for the caller to fill.
+    ''' </summary>
+    Friend Shared Function GraveRows(session As PropertyPublishSession, GraveIds As List(Of String)) As DataTable
             Dim DataTable = New DataTable
             DataTable.Columns.Add("RKV_ID")
             DataTable.Columns.Add("Kunde")
@@ -77,7 +98,7 @@ Public Class BestDataProvider
             DataTable.Columns.Add("Bestatteter")
             DataTable.Columns.Add("Qualitaet")
             DataTable.Columns.Add("Baumart")
-            DataTable.Columns.Add("ISHGBase", GetType(ISHGBase))
+            DataTable.Columns.Add("ISHGBase", GetType(PlanObject))
             DataTable.Columns.Add("Restlaufzeit", GetType(TimeSpan))
             ' MaxValue stays when no linked person row has both DATE_FROM and DATE_TO.
             DataTable.Columns.Item("Restlaufzeit").DefaultValue = TimeSpan.MaxValue
@@ -90,10 +111,10 @@ Public Class BestDataProvider
             DataTable.Columns.Item("Qualitaet").DefaultValue = ""
             DataTable.Columns.Item("Baumart").DefaultValue = ""
 
-            If Graves.Count > 0 Then
+            If GraveIds.Count > 0 Then
                 ' All RKVIDs go in one string, each quoted. For example, A and B become
                 ' 'A','B'.
-                Dim AllPersonsOnGraves = DBlayerBest.SelectPersonForGrab(session.DS, "'" & Join(Graves.Select(Function(Grave) Grave.RKVID).ToArray(), "','") & "'")
+                Dim AllPersonsOnGraves = DBlayerBest.SelectPersonForGrab(session.DS, "'" & Join(GraveIds.ToArray(), "','") & "'")
 
                 ' Groups link rows by ID2 and skips rows whose ID2 is empty. The lookup below
                 ' uses the untrimmed RKVID.
@@ -114,15 +135,14 @@ Public Class BestDataProvider
                 .Rows.Cast(Of Object).Select(Function(row As Object) CType(row, DataRow)) _
                 .ToDictionary(Function(row As DataRow) CStr(row("PNR")), Function(row As DataRow) row)
 
-                For Each Grave In Graves
+                For Each GraveRKVID In GraveIds
                     ' Quote characters are stripped only for the stored ID and the category
                     ' parsing.
-                    Dim GraveID = Grave.RKVID.Trim("'")
+                    Dim GraveID = GraveRKVID.Trim("'")
                     Dim GraveRow = DataTable.NewRow
-                    GraveRow("ISHGBase") = Grave
                     GraveRow("RKV_ID") = GraveID
-                    If GraveIDs_AllPersonsRowsDic.ContainsKey(Grave.RKVID) Then
-                        For Each PersonOnGraveRow In GraveIDs_AllPersonsRowsDic(Grave.RKVID)
+                    If GraveIDs_AllPersonsRowsDic.ContainsKey(GraveRKVID) Then
+                        For Each PersonOnGraveRow In GraveIDs_AllPersonsRowsDic(GraveRKVID)
                             Dim DateText As String = ""
                             If Not IsDBNull(PersonOnGraveRow("DATE_FROM")) AndAlso Not IsDBNull(PersonOnGraveRow("DATE_TO")) Then
                                 DateText = ", " & FMCommon.FromX14Date(PersonOnGraveRow("DATE_FROM").ToString).ToString("yyyy.MM.dd") & " - " & FMCommon.FromX14Date(PersonOnGraveRow("DATE_TO").ToString).ToString("yyyy.MM.dd")
@@ -175,15 +195,9 @@ Public Class BestDataProvider
 
                     DataTable.Rows.Add(GraveRow)
                 Next
-
-                ' Select() with no filter returns every row in insertion order.
-                PublishData(session, DataTable.Select())
             End If
-
-        Catch ex As Exception
-            LogHandler.LogError(GetType(BestDataProvider), ex.ToString(), ex)
-        End Try
-    End Sub
+            Return DataTable
+    End Function
 
     ''' <summary>
     ''' Reads both Gewerk 500 and 502. When elements share an RKVID, only the first is kept.
@@ -219,7 +233,7 @@ Public Class BestDataProvider
     ''' </summary>
     Public Function PublishData(session As PropertyPublishSession, data As System.Collections.IList) As Integer Implements IElementsDataProvider.PublishData
         For Each row As DataRow In data
-            Dim ISHGBase = CType(row("ISHGBase"), ISHGBase)
+            Dim ISHGBase = CType(row("ISHGBase"), PlanObject)
             Dim ObjectID = CStr(row("RKV_ID"))
             Dim OIDs = row("RKV_ID").ToString.Split("-")
 

@@ -37,9 +37,9 @@ Public Class BestFuhrparkDataProvider
 
 #Region "Publish Data"
 
-    Friend Sub PublishAllInternal(GraveIds As List(Of String), Optional ClearPrevData As Boolean = True)
-
-
+    Friend Sub PublishAllInternal(session As PropertyPublishSession, GraveIds As List(Of String), Optional ClearPrevData As Boolean = True)
+        If ClearPrevData Then session.Sink.ClearData(Me)
+        PublishData(session, BestDataProvider.GraveRows(session, GraveIds).Select())
     End Sub
 
     ''' <summary>
@@ -55,7 +55,7 @@ Public Class BestFuhrparkDataProvider
                 If Not GraveIds.Contains(Grave.RKVID) Then GraveIds.Add(Grave.RKVID)
             Next
 
-            PublishAllInternal(GraveIds, True)
+            PublishAllInternal(session, GraveIds, True)
         Catch ex As Exception
             LogHandler.LogError(GetType(BestFuhrparkDataProvider), ex.ToString(), ex)
         End Try

@@ -11,13 +11,17 @@ Namespace RKVView
     ''' column starts with one of the ids.
     ''' </summary>
     Function StartsWithAny(ds As TORTERIODataSource, column As String, quotedIds As String, parameters As List(Of DbParameter)) As String
-      Dim conditions As New List(Of String)
+      Return "(" & String.Join(" OR ", IdParameters(ds, quotedIds, parameters).Select(Function(name) $"{column} LIKE {name} || '%'")) & ")"
+    End Function
+
+    ''' <summary>Adds a parameter for each id of a quoted SQL id list and returns their names.</summary>
+    Function IdParameters(ds As TORTERIODataSource, quotedIds As String, parameters As List(Of DbParameter)) As List(Of String)
+      Dim names As New List(Of String)
       For Each id As String In quotedIds.Split(","c)
-        Dim name As String = "@id" & parameters.Count
-        parameters.Add(ds.GetNewParameter(name, id.Trim().Trim("'"c).Replace("''", "'")))
-        conditions.Add($"{column} LIKE {name} || '%'")
+        names.Add("@id" & parameters.Count)
+        parameters.Add(ds.GetNewParameter(names.Last(), id.Trim().Trim("'"c).Replace("''", "'")))
       Next
-      Return "(" & String.Join(" OR ", conditions) & ")"
+      Return names
     End Function
   End Module
 
@@ -143,17 +147,21 @@ Namespace RKVView
   End Class
 
   Public Class FMLiegenschaftsLayer
+    ''' <summary>The estates with their trimmed names.</summary>
     Public Shared Function SelectLiegList(ds As TORTERIODataSource, flag As Boolean, filter As Object) As DataTable
-      Throw New NotImplementedException()
+      Return ds.RunQuery("SELECT LIEGID AS liegid, trim(NAME) AS name_clean FROM T_LIEGENSCHAFT ORDER BY LIEGID")
     End Function
   End Class
 
   Public Class FMObjektLayer
+    ''' <summary>The objects (buildings) with their trimmed names.</summary>
     Public Shared Function SelectObjektList(ds As TORTERIODataSource, flag1 As Boolean, flag2 As Boolean, filter As String, other As Object) As DataTable
-      Throw New NotImplementedException()
+      Return ds.RunQuery("SELECT RKV_ID AS rkv_id, trim(NAME) AS obj_name_clean FROM T_OBJEKT ORDER BY RKV_ID")
     End Function
+
+    ''' <summary>The floors with their names.</summary>
     Public Shared Function SelectGeschossNameList(ds As TORTERIODataSource) As DataTable
-      Throw New NotImplementedException()
+      Return ds.RunQuery("SELECT RKV_KEY AS rkv_key, NAME AS name FROM T_GESCHOSS ORDER BY RKV_KEY")
     End Function
   End Class
 
@@ -181,8 +189,9 @@ End Namespace
 Namespace TORTERIO.BLL
 
   Public Class FMCommon
+    ''' <summary>The date of a 14-character yyyyMMddHHmmss text.</summary>
     Public Shared Function FromX14Date(text As String) As Date
-      Throw New NotImplementedException()
+      Return Date.ParseExact(text, "yyyyMMddHHmmss", Globalization.CultureInfo.InvariantCulture)
     End Function
     Public Shared Function ToX14DateNulled(value As Date) As String
       Throw New NotImplementedException()
@@ -207,20 +216,34 @@ End Namespace
 Namespace DOX.Framework.Core.ModuleLayers.Best
 
   Public Class DBlayerBest
+    ''' <summary>The persons' links (ID1 ends in the PNR, XID in the role) to the graves in the quoted list.</summary>
     Public Shared Function SelectPersonForGrab(ds As TORTERIODataSource, quotedIds As String) As DataTable
-      Throw New NotImplementedException()
+      Dim parameters As New List(Of DbParameter)
+      Return ds.RunQuery("SELECT ID1, ID2, XID, DATE_FROM, DATE_TO FROM BEST_LINK WHERE ID2 IN (" & String.Join(",", RKVView.IdParameters(ds, quotedIds, parameters)) & ") ORDER BY ID2, ROWID",
+                         parameters.ToArray())
     End Function
+
     Public Shared Function SelectAllPersonsForPropertyPublish(ds As TORTERIODataSource) As DataTable
-      Throw New NotImplementedException()
+      Return ds.RunQuery("SELECT PNR, FNAM, VNAM FROM BEST_PERSON")
     End Function
+
     Public Shared Function SelectBaumQualitaet(ds As TORTERIODataSource, treeId As String) As String
-      Throw New NotImplementedException()
+      Return TreeText(ds, "QUALITAET", treeId)
     End Function
+
     Public Shared Function SelectBaumart(ds As TORTERIODataSource, treeId As String) As String
-      Throw New NotImplementedException()
+      Return TreeText(ds, "BAUMART", treeId)
     End Function
+
+    Private Shared Function TreeText(ds As TORTERIODataSource, column As String, treeId As String) As String
+      Dim rows As DataTable = ds.RunQuery($"SELECT {column} FROM BEST_BAUM WHERE BAUM_ID = @treeId", New DbParameter() {ds.GetNewParameter("@treeId", treeId)})
+      Return If(rows.Rows.Count > 0, rows.Rows(0)(0).ToString(), String.Empty)
+    End Function
+
+    ''' <summary>The text of a two-character place code; an unknown code is its own text.</summary>
     Public Shared Function GetPlatzText(code As String) As String
-      Throw New NotImplementedException()
+      Dim texts As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase) From {{"LI", "links"}, {"RE", "rechts"}, {"MI", "Mitte"}}
+      Return If(texts.ContainsKey(code), texts(code), code)
     End Function
   End Class
 
