@@ -134,9 +134,8 @@ Public Class MFDataProvider
                 sql = sql & "left join T_MIET_PREIS_ZUW AS PZM ON Mieter.MIETER_ID=PZM.ID1 AND " & RkvObjectType.rkvMietflachenmanagementMIETER & "=PZM.TYP" & vbCrLf
                 sql = sql & "left join T_MIET_PREISE AS PM ON PZM.PREIS_ID=PM.PREIS_ID" & vbCrLf
                 ' Only the first 14 characters of the room key are compared. The list from
-                ' session.GesIds(True) is placed into the SQL text as is, so it must already
-                ' be a valid SQL value list.
-                sql = sql & "where LEFT(ASG.[KEY],14) in (" & session.GesIds(True) & ") AND ASG.KEY_NAME='RKV'" & vbCrLf
+                ' session.GesIDsStr(True) quotes each id and is placed into the SQL text as is.
+                sql = sql & "where LEFT(ASG.[KEY],14) in (" & session.GesIDsStr(True) & ") AND ASG.KEY_NAME='RKV'" & vbCrLf
                 sql = sql & "AND (Areal.DATE_TO >= @cutime AND Areal.DATE_FROM <= @cutime)" & vbCrLf
                 ' The partial-area branch always supplies a NULL status, so this filter only
                 ' removes direct assignments that have a status.
@@ -212,7 +211,7 @@ Public Class MFDataProvider
             Dim listOfRkv As New HashSet(Of String)
 
             ' Counts cover every room in GesIds, not only the rows passed in data.
-            Dim dics = GetMultiAssignes(session.DS, session.GesIds(True), vuid)
+            Dim dics = GetMultiAssignes(session.DS, session.GesIDsStr(True), vuid)
 
             ' Marker shown instead of description, remark and prices when a room is assigned
             ' several times for one type.

@@ -170,17 +170,32 @@ End Namespace
 Namespace RKVView.BLL
 
   Public Class FMSchluessel
+    ''' <summary>The locking system of an estate.</summary>
     Public Shared Function GetSchliessanlage(ds As TORTERIODataSource, keyPrefix As String) As DataTable
-      Throw New NotImplementedException()
+      Return ds.RunQuery("SELECT ID AS id, NAME FROM SM_ANLAGE WHERE LIEG_ID = @prefix ORDER BY ID", New DbParameter() {ds.GetNewParameter("@prefix", keyPrefix)})
     End Function
+
+    ''' <summary>
+    ''' The cylinders of a locking system whose doors' keys lie between the two prefixes, with
+    ''' the doors' inner and outer rooms and the keys (and their holders) that lock them.
+    ''' </summary>
     Public Shared Function SelectSchluesselZuRaum(ds As TORTERIODataSource, systemId As Integer, fromRoom As String, toRoom As String, flag As Boolean) As DataTable
-      Throw New NotImplementedException()
+      Return ds.RunQuery("SELECT z.TUER_ID AS tuer_id, a.ID AS anlagenid, a.NAME AS anlagenname, t.INNEN AS innen, " &
+                         "ri.RAUMBUCHNUMMER AS innenrbnr, ra.RAUMBUCHNUMMER AS aussenrbnr, ri.TUERSNR AS innentrsnr, ra.TUERSNR AS aussentrsnr, ri.NUTZUNG AS innennutzung, ra.NUTZUNG AS aussennutzung, " &
+                         "z.SYSTEM AS zylindersystem, z.ZYLINDER_NR AS zylinder_nr, z.NAME AS zyl_name, s.SCHLUESSEL_NR AS schluessel_nr, s.NAME AS schl_name, s.IDENT AS ident " &
+                         "FROM SM_ZYLINDER z JOIN SM_ANLAGE a ON a.ID = z.ANLAGEN_ID " &
+                         "LEFT JOIN (SELECT RKV_ID, ZU_RAUM_INNEN AS INNEN, ZU_RAUM_AUSSEN AS AUSSEN FROM qrr_tuer UNION ALL SELECT RKV_ID, ZU_RAUM_INNEN, ZU_RAUM_AUSSEN FROM qrr_fenster " &
+                         "UNION ALL SELECT RKV_ID, ZU_RAUM_ID, ZU_RAUM_ID FROM QRR_LOCKABLE_ITEMS) t ON t.RKV_ID = z.TUER_ID " &
+                         "LEFT JOIN QRR_RAUM ri ON ri.RKV_ID = t.INNEN LEFT JOIN QRR_RAUM ra ON ra.RKV_ID = t.AUSSEN " &
+                         "LEFT JOIN SM_SCHLIESST l ON l.ZYLINDER_NR = z.ZYLINDER_NR LEFT JOIN SM_SCHLUESSEL s ON s.SCHLUESSEL_NR = l.SCHLUESSEL_NR " &
+                         "WHERE z.ANLAGEN_ID = @systemId AND substr(z.TUER_ID, 1, length(@from)) BETWEEN @from AND @to ORDER BY z.TUER_ID, z.ZYLINDER_NR, s.SCHLUESSEL_NR",
+                         New DbParameter() {ds.GetNewParameter("@systemId", systemId), ds.GetNewParameter("@from", fromRoom), ds.GetNewParameter("@to", toRoom)})
     End Function
   End Class
 
   Public Class FMMiete
     Public Shared Function GetMietArealTypes(ds As TORTERIODataSource) As DataTable
-      Throw New NotImplementedException()
+      Return ds.RunQuery("SELECT MIET_TYP_ID, Name FROM T_MIET_TYP ORDER BY MIET_TYP_ID")
     End Function
   End Class
 
@@ -193,17 +208,15 @@ Namespace TORTERIO.BLL
     Public Shared Function FromX14Date(text As String) As Date
       Return Date.ParseExact(text, "yyyyMMddHHmmss", Globalization.CultureInfo.InvariantCulture)
     End Function
+    ''' <summary>The yyyyMMddHHmmss text of the date with its time part zeroed.</summary>
     Public Shared Function ToX14DateNulled(value As Date) As String
-      Throw New NotImplementedException()
+      Return value.Date.ToString("yyyyMMddHHmmss", Globalization.CultureInfo.InvariantCulture)
     End Function
   End Class
 
   Public Class FixedGUIDs
-    Public Shared ReadOnly Property RKVI_Zuweisung_Mietareal As Guid
-      Get
-        Throw New NotImplementedException()
-      End Get
-    End Property
+    ''' <summary>The assign key of rental-area assignments.</summary>
+    Public Shared ReadOnly Property RKVI_Zuweisung_Mietareal As New Guid("5a6e1c2b-7d4f-4e8a-9b3c-0f1d2e3a4b5c")
   End Class
 
   Public Enum RkvObjectType
