@@ -15,9 +15,6 @@ Namespace DOX.Framework.Core
     Public Sub New(text As String)
       Me.Text = text
     End Sub
-    Public Overrides Function ToString() As String
-      Return Text
-    End Function
   End Class
 
   Public Class ObjectTypeFieldDefinition

@@ -10,7 +10,6 @@ Imports Microsoft.Data.Sqlite
 Namespace TORTERIO
 
   Public Class TORTERIODataSource
-    Implements IDisposable
 
     Private Shared ReadOnly AttachedSchemas As String() = {"rkv", "torterio_dox", "BGH", "sys"}
     Private Shared ReadOnly StatementStarts As String() = {"declare", "insert", "update", "delete", "select", "create", "drop"}
@@ -299,9 +298,6 @@ Namespace TORTERIO
 
 #End Region
 
-    Public Sub Dispose() Implements IDisposable.Dispose
-      m_Connection.Dispose()
-    End Sub
   End Class
 
 End Namespace
