@@ -52,12 +52,10 @@ Namespace TORTERIO
     Public Function RunQuery(sql As String, parameters As DbParameter()) As DataTable
       Dim proc As Match = Regex.Match(sql, "^\s*if\s+exists\s*\((?<check>.*)\)\s*begin\s+exec\s+(?<name>\S+)\s+(?<args>.*?)\s*end\s*$", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
       If proc.Success Then
+        If RunQuery(proc.Groups("check").Value, parameters).Rows.Count = 0 Then Return New DataTable()
         Dim name As String = proc.Groups("name").Value.Split("."c).Last().Trim("["c, "]"c)
         Dim body As DataTable = RunQuery("SELECT body FROM sys.procedures WHERE name = @procname", New DbParameter() {GetNewParameter("@procname", name)})
-        If RunQuery(proc.Groups("check").Value, parameters).Rows.Count = 0 OrElse body.Rows.Count = 0 Then
-          Return New DataTable()
-        End If
-        Return RunQuery(body.Rows(0)(0).ToString(), parameters)
+        Return If(body.Rows.Count = 0, New DataTable(), RunQuery(body.Rows(0)(0).ToString(), parameters))
       End If
       Dim booleanColumns As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
       Dim result As New DataTable()
