@@ -114,15 +114,16 @@ Partial Public Class BELDataProvider
             LogError(GetType(BELDataProvider), _
                      $"PublishAllIntGrob VersionID: {gVersID}, AllowRead: {allowRead}, GesId: {gesId}")
 
-            ' An empty key publishes nothing and logs nothing beyond the line above.
-            If gesId <> String.Empty Then
+            ' An empty key or no read right publishes nothing and logs nothing beyond the line
+            ' above.
+            If gesId <> String.Empty AndAlso allowRead Then
                 ' Callers may pass the key bare or already quoted. It is wrapped once so the layer
                 ' always receives a quoted literal.
                 If gesId.StartsWith("'") = False Then
                     gesId = "'" + gesId + "'"
                 End If
 
-                Dim dtGBeleg As DataTable = FMBelegungLayer.GetGBelegInfoPublish(session.DS, gesId, CStr(gVersID), gesId.Substring(0, 10))
+                Dim dtGBeleg As DataTable = FMBelegungLayer.GetGBelegInfoPublish(session.DS, gesId, CStr(gVersID), gesId.Substring(1, 10))
 
                 ' Informationen eintragen
                 PublishInfoGBeleg(dtGBeleg, session)
@@ -767,7 +768,7 @@ Partial Public Class BELDataProvider
                         Daten = New Dictionary(Of String, PropertyValue)
 
                         ' This opens the new room with the current row as person 1.
-                        Info = New PropertyValue("DBPers" + RowCount.ToString, GetNameValue(dr, GroupLevel), "Person " + RowCount.ToString, "Detailbelegungsmanagement", "", GetType(System.String).FullName)
+                        Info = New PropertyValue("DBPers" + RowCount.ToString, GetNameValue(dr, GroupLevel) & If(dr("beschaeftigungsart").ToString <> String.Empty, " (" & dr("beschaeftigungsart").ToString & ")", ""), "Person " + RowCount.ToString, "Detailbelegungsmanagement", "", GetType(System.String).FullName)
                         Daten.Add(Info.Name, Info)
 
                         Dim abt As String = dr("Abteilung").ToString
@@ -827,9 +828,13 @@ Partial Public Class BELDataProvider
                     AbteilungenHash.Values.CopyTo(tempInhalt, 0)
                     Info = New PropertyValue("DBAbteilungen", Join(tempInhalt, ", "), "Abteilungen", "Detailbelegungsmanagement", "", GetType(System.String).FullName)
                     Daten.Add(Info.Name, Info)
+                    Info = New PropertyValue("DBAbteilung", "**MB**", "Abteilung", "Detailbelegungsmanagement", "", GetType(System.String).FullName)
+                    Daten.Add(Info.Name, Info)
                     Dim tempInhaltLang(AbteilungenLangHash.Count - 1) As String
                     AbteilungenLangHash.Values.CopyTo(tempInhaltLang, 0)
                     Info = New PropertyValue("DBAbteilungenLang", Join(tempInhaltLang, ", "), "Abteilungen Lang", "Detailbelegungsmanagement", "", GetType(System.String).FullName)
+                    Daten.Add(Info.Name, Info)
+                    Info = New PropertyValue("DBAbteilungLang", "**MB**", "Abteilung Lang", "Detailbelegungsmanagement", "", GetType(System.String).FullName)
                     Daten.Add(Info.Name, Info)
                 End If
 
@@ -1007,9 +1012,8 @@ Partial Public Class BELDataProvider
                         drow("VNAM").ToString.Trim & vbNewLine & WStLabel & " " &
                         drow("PKRK").ToString.Trim & vbNewLine
 
-                    ' Contains is a substring test. An extension that is part of one already
-                    ' listed, such as 12 after 123, is not added again.
-                    If Not Klappen.Contains(drow("klappe").ToString) Then
+                    ' Each extension is listed once; an empty one is not listed.
+                    If Not Klappen.Split(vbNewLine).Contains(drow("klappe").ToString) Then
                         Klappen = Klappen & drow("klappe").ToString & vbNewLine
                     End If
 
@@ -1024,12 +1028,11 @@ Partial Public Class BELDataProvider
                 If Klappen.Length > 0 Then
                     Klappen = Klappen.Substring(0, Klappen.Length - 2)
                 End If
-                ' Each double line break is removed entirely, so the text on either side is
-                ' joined. "A", an empty VNAM line and "B" end up as "AB". Trim also drops leading
-                ' and trailing line breaks.
+                ' Each double line break becomes one, so "A", an empty VNAM line and "B" end up
+                ' as "A" and "B" on two lines. Trim also drops leading and trailing line breaks.
                 While InStr(PersonenFN, vbNewLine & vbNewLine) > 0
                     'Alle Leerzeilen eliminieren
-                    PersonenFN = PersonenFN.Replace(vbNewLine & vbNewLine, "").Trim
+                    PersonenFN = PersonenFN.Replace(vbNewLine & vbNewLine, vbNewLine).Trim
                 End While
                 If PersonenFN.EndsWith(vbNewLine) Then
                     PersonenFN = PersonenFN.Substring(0, PersonenFN.Length - 2)
@@ -1161,7 +1164,7 @@ Partial Public Class BELDataProvider
         'Detailbelegungsinfo löschen
         Select Case Publisher
             Case InfoPublisherEnum.AP
-                session.Sink.PublishInformation(DataCollectorAdress, PNDetailBeleg, Key, Nothing)
+                session.Sink.PublishInformation(DataCollectorAdress, PNAP, Key, Nothing)
             Case InfoPublisherEnum.Detailbelegung
                 session.Sink.PublishInformation(DataCollectorAdress, PNDetailBeleg, Key, Nothing)
             Case InfoPublisherEnum.Grobbelegung

@@ -280,7 +280,7 @@ Public Class BestDataProvider
                         If Not IsNumeric(OIDs(4)) Then
                             PlatzText = DBlayerBest.GetPlatzText(Right(OIDs(4), 2))
                         End If
-                        PropVal = New PropertyValue("BEST_Platz", PlatzText, "Platz", ProvidedName, "Platz", GetType(Integer).FullName)
+                        PropVal = New PropertyValue("BEST_Platz", PlatzText, "Platz", ProvidedName, "Platz", GetType(String).FullName)
                         ValueDic.Add(PropVal.Name, PropVal)
                     End If
                 ElseIf OIDs(2) = "002" Then

@@ -76,10 +76,9 @@ Public Class DOXDataProvider
             If gesIDs IsNot Nothing AndAlso gesIDs.Length > 0 Then
                 Dim ds = DOX.Framework.Core.DataElements.SelectAssignedElementsData(session.DS, session.Appspace, gesIDs, True)
                 Dim elementTypeCategories As Dictionary(Of String, String) = DOX.Framework.Core.DataTypes.GetCategoryPerElement(session.DS, session.Appspace)
-                ' Returning here also skips the per-HID pass below, so plan objects get no
-                ' DOX_ properties when the query yields no tables.
+                ' Without tables this pass adds nothing; the per-HID pass below still runs.
                 If ds Is Nothing OrElse ds.Tables.Count = 0 Then
-                    Return PValsByKey
+                    ds = New DataSet()
                 End If
                 Dim ElementProperties As New Dictionary(Of String, Dictionary(Of String, PropertyValue))
                 For Each table As DataTable In ds.Tables

@@ -232,13 +232,13 @@ Public Class KOSTDataProvider
                 ' from the first row only. Example: 10 m² at 33.34/33.33/33.33 gives 3.33
                 ' three times, sum 9.99, areaDiff 0.01. Row("FLAECHE") finds the column
                 ' aliased flaeche because DataRow column lookup ignores case when the name is
-                ' unique.
-                Dim area As Double = kostarem.Group.Select(Function(row As DataRow) Math.Round(CDbl(row("FLAECHE")) / 100 * Math.Round(CDbl(row("PROZENT")), KostPrec), KostPrec)).Sum(Function(flaeche As Double) flaeche)
+                ' unique. A room without an area counts 0 here and shows no area.
+                Dim area As Double = kostarem.Group.Select(Function(row As DataRow) Math.Round(If(IsDBNull(row("FLAECHE")), 0.0, CDbl(row("FLAECHE"))) / 100 * Math.Round(CDbl(row("PROZENT")), KostPrec), KostPrec)).Sum(Function(flaeche As Double) flaeche)
                 area = Math.Round(area, AreaPrec) 'if number has more than x digits after comma; then the sum is rounded too. this happens espacialy in the gui's, so the sum is incorrect too then
 
                 'Wenn der Raum ungerade aufgeteilt wurde, dann wurde der Diff der Kostenstelle zugeschlagen, die den größten Flächenanteil hat.
                 'Die Flächen Rundungsdifferenzen wurden schon im Code berücksichtigt. Also einfach die Prozentdifferenzen berücksichtigen.
-                Dim areaDiff As Double = Math.Round(firstRow("FLAECHE") - area, AreaPrec)
+                Dim areaDiff As Double = If(IsDBNull(firstRow("FLAECHE")), 0.0, Math.Round(firstRow("FLAECHE") - area, AreaPrec))
 
                 For cntKost As Integer = 0 To kostarem.Group.Count - 1
                     Dim kostenRow As DataRow = kostarem.Group(cntKost)
@@ -294,7 +294,7 @@ Public Class KOSTDataProvider
             Next
 
             session.Sink.PublishInformation("Eigenschaftenfärbung", "KOSTMan", Nothing, Nothing)
-            session.Sink.PublishInformation("Beschriften", "FLMan", Nothing, Nothing)
+            session.Sink.PublishInformation("Beschriften", "KOSTMan", Nothing, Nothing)
 
             session.Sink.CollectedDataChanged("KOSTMan")
 

@@ -10,8 +10,8 @@ Public Class LIGDataProvider
     Implements IElementsDataProvider
 
     ''' <summary>
-    ''' Filled on the first PublishAll and then kept for the life of this instance, so later
-    ''' database changes to names only show up in a new instance.
+    ''' Filled on the first PublishAll that reads all names and then kept for the life of this
+    ''' instance, so later database changes to names only show up in a new instance.
     ''' </summary>
     Private m_NameList As Dictionary(Of String, String)
 
@@ -60,20 +60,22 @@ Public Class LIGDataProvider
                 Dim objList As System.Data.DataTable = FMObjektLayer.SelectObjektList(session.DS, True, True, String.Empty, Nothing)
                 Dim gesList As System.Data.DataTable = FMObjektLayer.SelectGeschossNameList(session.DS)
 
-                m_NameList = New Dictionary(Of String, String)
+                Dim nameList As New Dictionary(Of String, String)
 
                 ' A DBNull in a key or name column makes CStr throw. That ends the whole run in
-                ' the Catch at the end, before any element is published.
+                ' the Catch at the end, before any element is published, and the names are read
+                ' again on the next run.
                 For Each row As System.Data.DataRow In liegList.Rows
-                    If m_NameList.ContainsKey(CStr(row("liegid"))) = False Then m_NameList.Add(CStr(row("liegid")), CStr(row("name_clean")))
+                    If nameList.ContainsKey(CStr(row("liegid"))) = False Then nameList.Add(CStr(row("liegid")), CStr(row("name_clean")))
                 Next
                 For Each row As System.Data.DataRow In objList.Rows
                     Dim key As String = CStr(row("rkv_id"))
-                    If m_NameList.ContainsKey(key) = False Then m_NameList.Add(key, CStr(row("obj_name_clean")))
+                    If nameList.ContainsKey(key) = False Then nameList.Add(key, CStr(row("obj_name_clean")))
                 Next
                 For Each row As System.Data.DataRow In gesList.Rows
-                    If m_NameList.ContainsKey(CStr(row("rkv_key"))) = False Then m_NameList.Add(CStr(row("rkv_key")), CStr(row("name")))
+                    If nameList.ContainsKey(CStr(row("rkv_key"))) = False Then nameList.Add(CStr(row("rkv_key")), CStr(row("name")))
                 Next
+                m_NameList = nameList
             End If
 
             ' Every property is declared as type System.String, whatever the column actually

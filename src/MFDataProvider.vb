@@ -249,11 +249,9 @@ Public Class MFDataProvider
                     End If
                 Else
                     dicMieterByRkv.Add(key, row(PropDisplayNameMieterName).ToString())
-                    ' A missing tenant still enters its "(kein Mieter)" name, but no id is
-                    ' recorded for it.
-                    If Not IsDBNull(row("mieter_id")) Then
-                        MieterIdsByRkv.Add(row("mieter_id") & "-" & key)
-                    End If
+                    ' A missing tenant enters its "(kein Mieter)" name once, recorded under an
+                    ' empty id.
+                    MieterIdsByRkv.Add(row("mieter_id") & "-" & key)
                 End If
 
             Next
@@ -291,6 +289,9 @@ Public Class MFDataProvider
                         tsuffix += "-" + row("VERSIONUID").ToString
                         proppref += "-" + row("VersionName").ToString
                     End If
+                    ' A further row of the same type and version only adds to the name lists
+                    ' above; the room's properties come from its first row.
+                    If props.ContainsKey("MFAreal" + tsuffix) Then Continue For
 
                     Dim pv As PropertyValue
 

@@ -298,7 +298,7 @@ Public Class PARKDataProvider
                 Next
 
                 ' The last group is finished here, because the loop only flushes a group when the
-                ' next one starts. With several departments only PKAbts is set.
+                ' next one starts.
                 If NutzerDict.Count = 1 Then
                     Dim gp As IEnumerator = NutzerDict.GetEnumerator
                     gp.MoveNext()
@@ -308,6 +308,8 @@ Public Class PARKDataProvider
                     Dim tmpString(NutzerDict.Count - 1) As String
                     NutzerDict.Values.CopyTo(tmpString, 0)
                     pp = New PropertyValue(PKAbts, Join(tmpString, ", "), PDAbts, ParkCat, "", typStr)
+                    props.Add(pp.Name, pp)
+                    pp = New PropertyValue(PKAbt, "**MB**", PDAbt, ParkCat, "", typStr)
                     props.Add(pp.Name, pp)
                 End If
                 pp = New PropertyValue(PKPNum, dr("PNUM"), PDPNum, ParkCat, "", typStr)
@@ -334,11 +336,11 @@ Public Class PARKDataProvider
                 session.Sink.AddData(Me, RKVID, props)
             End If
             ' Colouring and labelling are requested only after all groups have been added. Any
-            ' exception skips both, is discarded without logging, and the function returns 0.
+            ' exception skips both, is logged, and the function returns 0.
             session.Sink.PublishInformation(PropertyColorAdress, PNParkMan, Nothing, Nothing)
             session.Sink.PublishInformation(AnnotateAdress, PNParkMan, Nothing, Nothing)
         Catch ex As Exception
-
+            TORTERIO.LogHandler.LogError(GetType(PARKDataProvider), "Fehler beim Publizieren der Eigenschaften! (PARKDataProvider)", ex)
         End Try
     End Function
 
@@ -459,9 +461,8 @@ Public Class TuerSchildDataProvider
             If Not session.GesIds Is Nothing AndAlso session.GesIds.Count > 0 Then
                 For Each GesId As String In session.GesIds
                     If session.SecProv.GetInheritedSecPolicyProjectDependend(Me.ProvidedName, GesId).AllowRead Then
-                        ' This query selects only the room label table, without the lookup join
-                        ' that supplies COLOR_NAME.
-                        Dim TuerSchildTable As DataTable = session.DS.RunQuery("SELECT * FROM T_FM_RAUM_BEZ WHERE Left(RKV_Id,14)='" & Replace(GesId, "'", "''") & "'")
+                        ' The lookup join supplies COLOR_NAME, as in PublishAll.
+                        Dim TuerSchildTable As DataTable = session.DS.RunQuery("SELECT bez.*,lu.NAME as COLOR_NAME FROM T_FM_RAUM_BEZ as bez LEFT JOIN T_FM_LOOKUP as lu on bez.COLOR_ID=lu.ID WHERE Left(RKV_Id,14)='" & Replace(GesId, "'", "''") & "'")
                         If Not TuerSchildTable Is Nothing AndAlso TuerSchildTable.Rows.Count > 0 Then
                             Me.PublishData(session, TuerSchildTable.Select)
                         End If

@@ -33,7 +33,7 @@ Public Class PropertyPublishSession
 
     ''' <summary>
     ''' Keyed by trade ID. Key 0 holds all elements, and once it exists the other keys are filtered
-    ''' from it. Publish does not clear this cache, so entries survive repeated Publish calls.
+    ''' from it. Each Publish clears it, so no elements of an earlier run's document or project stay.
     ''' </summary>
     Public ReadOnly Property PlanElementCache As Dictionary(Of Integer, List(Of PlanObject))
     ''' <summary>
@@ -92,6 +92,7 @@ Public Class PropertyPublishSession
     End Sub
     Public Function Publish(options As PropertyPublishSessionOptions) As Dictionary(Of String, List(Of PropertyValue))
         m_Options = options
+        PlanElementCache.Clear()
         GesIds = New List(Of String)()
         If options.XmlDoc IsNot Nothing Then
             Dim floorIDs As String() = ObjectKeyProvider.GetFloorIds_FromROOMs_Arr(options.XmlDoc)
@@ -215,10 +216,9 @@ Public Class PropertyPublishSession
                         result.Add(attribute.RKVKEY, New List(Of PropertyValue))
                     End If
                     If showEmpty Then
-                        ' This replaces the list, so for a shared RKVKEY only the last element's
-                        ' attributes remain. The filtered branch below instead appends from all of
-                        ' them.
-                        result(attribute.RKVKEY) = attribute.Attributes.Values.ToList
+                        ' Appends, so a shared RKVKEY gets the attributes of all its elements, as
+                        ' in the filtered branch below.
+                        result(attribute.RKVKEY).AddRange(attribute.Attributes.Values)
                     Else
                         For Each propValue As PropertyValue In attribute.Attributes.Values
                             ' Values that are Nothing or whose ToString is empty are left out.

@@ -104,7 +104,7 @@ Public Function PublishData(ByVal session As PropertyPublishSession) As Integer 
            If dt.Rows.Count > 0 Then
 			For Each DR As DataRow In dt.Rows
 				ZaehlerAnzahlExd = ZaehlerAnzahlExd + 1
-				If PublishMaxAnzahl > 0 AndAlso ZaehlerAnzahlExd >= PublishMaxAnzahl Then
+				If PublishMaxAnzahl > 0 AndAlso ZaehlerAnzahlExd > PublishMaxAnzahl Then
                        pv = New PropertyValue("SMMaxCountExceeded", "max. Eigenschaftsanzahl (" & PublishMaxAnzahl.ToString & ") überschritten.", "max. Zuwesiung", propertycat, "", p_DataType)
                        DicValues.Add(pv.Name, pv)
                        Exit For
@@ -157,7 +157,7 @@ Public Function PublishData(ByVal session As PropertyPublishSession) As Integer 
                            DicValues.Add(pv.Name, pv)
                        End If
                    End If
-                   If lastZylinderNr.Contains(DR("zylinder_nr").ToString) Then
+                   If (", " & lastZylinderNr).Contains(", " & DR("zylinder_nr").ToString & ", ") Then
 					lastinnenid = DR("tuer_id").ToString
 				Else
 					lastZylinderNr = lastZylinderNr & DR("zylinder_nr").ToString & ", "
@@ -345,13 +345,13 @@ End Sub
                Dim TuerEx As String = ""
                TuerEx += "select RKV_id,ZU_RAUM_INNEN as INNEN,ZU_RAUM_AUSSEN as AUSSEN " + vbNewLine
                TuerEx += "from qrr_tuer " + vbNewLine
-               TuerEx += "where Left(rkv_id, 14) In (" + RaumID + ")" + vbNewLine
+               TuerEx += "where Left(rkv_id, 14) In (" + session.GesIDsStr(True) + ")" + vbNewLine
                TuerEx += "union all select RKV_id,ZU_RAUM_INNEN as INNEN,ZU_RAUM_AUSSEN as AUSSEN " + vbNewLine
                TuerEx += "from qrr_fenster " + vbNewLine
-               TuerEx += "where Left(rkv_id, 14) In (" + RaumID + ")" + vbNewLine
+               TuerEx += "where Left(rkv_id, 14) In (" + session.GesIDsStr(True) + ")" + vbNewLine
                TuerEx += "union all select RKV_id,ZU_RAUM_ID as INNEN,ZU_RAUM_ID as AUSSEN " + vbNewLine
                TuerEx += "from QRR_LOCKABLE_ITEMS " + vbNewLine
-               TuerEx += "where Left(rkv_id, 14) In (" + RaumID + ")" + vbNewLine
+               TuerEx += "where Left(rkv_id, 14) In (" + session.GesIDsStr(True) + ")" + vbNewLine
                Dim TuerIDsListe As String = ""
                Dim dtT As DataTable = session.DS.RunQuery(TuerEx)
                For Each drT As DataRow In dtT.Rows
@@ -364,6 +364,7 @@ End Sub
            End If
            session.Sink.PublishInformation("Eigenschaftenfärbung", "SMMan", Nothing, Nothing)
        Catch ex As Exception
+           LogHandler.LogError(GetType(SMDataProvider), "Fehler beim publizieren der Daten SMDataProvider.", ex)
        End Try
        'Status/Flag in Session aufheben damit gefärbt wird
        TORTERIO.SessionService.Set(CStr(True), True)
@@ -398,7 +399,7 @@ End Sub
 
            For Each DR As DataRow In dt.Rows
                ZaehlerAnzahlExd = ZaehlerAnzahlExd + 1
-               If PublishMaxAnzahl > 0 AndAlso ZaehlerAnzahlExd >= PublishMaxAnzahl Then
+               If PublishMaxAnzahl > 0 AndAlso ZaehlerAnzahlExd > PublishMaxAnzahl Then
                    Exit For
                End If
                If DR("innen").ToString <> String.Empty Then
@@ -418,7 +419,7 @@ End Sub
 
                    InnenID = DR("innen").ToString
 
-                   If lastZylinderNr.Contains(DR("zylinder_nr").ToString) Then
+                   If (", " & lastZylinderNr).Contains(", " & DR("zylinder_nr").ToString & ", ") Then
 
                        tempTuerAnwesend = DR("zylinder_nr").ToString
 
@@ -435,7 +436,7 @@ End Sub
                        pv = New PropertyValue("Zylindernr" & zi & lastAenderung.Replace("ü", "ue"), IIf(IsDBNull(DR("zylinder_nr")), "keine Zuweisung", DR("zylinder_nr")), m_ZylName, lastAenderung, m_ZylTuerDesc, p_DataType)
                        DicValues.Add(pv.Name, pv)
                    End If
-                   If Not lastSchluesselNr.Contains(DR("schluessel_nr").ToString) OrElse DR("schluessel_nr").ToString = String.Empty Then
+                   If Not (", " & lastSchluesselNr).Contains(", " & DR("schluessel_nr").ToString & ", ") OrElse DR("schluessel_nr").ToString = String.Empty Then
                        pv = New PropertyValue("Schlüsselbes" & zi & lastAenderung, IIf(IsDBNull(DR("schl_name")), "keine Zuweisung", DR("schl_name")), m_KeyNameDesc, lastAenderung, m_KeyTuerDesc, p_DataType)
                        DicValues.Add(pv.Name, pv)
                        lastSchluesselNr = lastSchluesselNr & DR("schluessel_nr").ToString & ", "

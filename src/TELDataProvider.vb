@@ -50,18 +50,18 @@ Public Class TELDataProvider
           If session.SecProv.GetInheritedSecPolicyProjectDependend(ProvidedName, GesId).AllowRead = True Then
             strGesIds = strGesIds & "'" & GesId & "',"
           End If
-          strGesIds = strGesIds.TrimEnd(",")
         Next
+        strGesIds = strGesIds.TrimEnd(",")
 
         ' Nur wenns was zu laden gibt
         If strGesIds <> String.Empty Then
           ' The table variable maps book numbers to RKV_IDs. This lets the distributor table be
           ' joined twice: once for the distributor's own room and once for the room it serves.
           Dim sqlWhereTEL As String = " declare @tabRBNR_to_RKV_ID table (RAUMBUCHNUMMER nvarchar(300),RKV_ID  nvarchar(300),TUERSNR  nvarchar(300), NUTZUNG nvarchar(400))" & vbCrLf
-          sqlWhereTEL &= "insert into @tabRBNR_to_RKV_ID (RAUMBUCHNUMMER,RKV_ID,TUERSNR)" & vbCrLf
-          sqlWhereTEL &= "select RAUMBUCHNUMMER, RKV_ID, TUERSNR" & vbCrLf
+          sqlWhereTEL &= "insert into @tabRBNR_to_RKV_ID (RAUMBUCHNUMMER,RKV_ID,TUERSNR,NUTZUNG)" & vbCrLf
+          sqlWhereTEL &= "select RAUMBUCHNUMMER, RKV_ID, TUERSNR, NUTZUNG" & vbCrLf
           sqlWhereTEL &= "from QRR_RAUM" & vbCrLf
-          sqlWhereTEL &= "where left(rkv_id,14) in ('000014-001-106')" & vbCrLf
+          sqlWhereTEL &= "where left(rkv_id,14) in (" & strGesIds & ")" & vbCrLf
           sqlWhereTEL &= "Select distinct" & vbCrLf
           sqlWhereTEL &= "vert.VERT_VerteilerNr, vert.VERT_Kabel, qrr_vert.RAUMBUCHNUMMER As RBNR_VERT, qrr_vert.TUERSNR As TSNR_VERT, qrr_vert.NUTZUNG As NU_VERT," & vbCrLf
           sqlWhereTEL &= "qrr.RKV_ID, qrr_vert.RKV_ID As rkv_id_vert" & vbCrLf
@@ -121,10 +121,9 @@ Public Class TELDataProvider
 
         RKV_ID = CStr(row("RKV_ID"))
 
-        ' Cable numbering differs between runs. In the first run the counter goes up before use,
-        ' so cables are Kabel1, Kabel2 and so on. After a room change it is reset to 0 after the
-        ' increment. Example: room A with 3 rows gives Kabel1 to Kabel3, and room B with 2 rows
-        ' gives Kabel0 and Kabel1.
+        ' Cables are numbered from 1 in every room: the counter goes up before use and is set
+        ' to 1 for a new room's first cable. Example: room A with 3 rows gives Kabel1 to Kabel3,
+        ' and room B with 2 rows gives Kabel1 and Kabel2.
         counteralt = counteralt + 1
         'wenn neue RKV_ID
         If curRKV_ID <> RKV_ID Then
@@ -133,7 +132,7 @@ Public Class TELDataProvider
           PubishReverse(session, cur_vals, curRKV_ID)
 
           cur_vals = New Dictionary(Of String, PropertyValue)
-          counteralt = 0
+          counteralt = 1
           pv = New PropertyValue("TELVertRBNR", row("RBNR_Vert").ToString, "Verteiler Raumbuchnummer", Category, "", GetType(String).FullName)
           cur_vals.Add(pv.Name, pv)
           pv = New PropertyValue("TELVertTSNR", row("TSNR_Vert").ToString, "Verteiler Türschildnummer", Category, "", GetType(String).FullName)

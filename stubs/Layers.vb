@@ -43,11 +43,11 @@ Namespace RKVView
   End Class
 
   Public Class FMBelegungLayer
-    ''' <summary>The departments of one rough-occupancy version on the floors, sorted by RKV_KEY.</summary>
+    ''' <summary>The departments of one rough-occupancy version on the floors of the project (key), sorted by RKV_KEY.</summary>
     Public Shared Function GetGBelegInfoPublish(ds As TORTERIODataSource, gesId As String, gVersId As String, key As String) As DataTable
-      Dim parameters As New List(Of DbParameter) From {ds.GetNewParameter("@versId", CInt(gVersId))}
+      Dim parameters As New List(Of DbParameter) From {ds.GetNewParameter("@versId", CInt(gVersId)), ds.GetNewParameter("@key", key)}
       Return ds.RunQuery("SELECT g.RKV_KEY, g.NAME_KURZ, g.NAME, g.DIREKTION AS Direktion, v.VERSION, v.NAME AS GVersName, v.ID AS GVersID " &
-                         "FROM T_FM_GBELEG g JOIN T_FM_VERSION v ON v.ID = g.VERS_ID WHERE g.VERS_ID = @versId AND " &
+                         "FROM T_FM_GBELEG g JOIN T_FM_VERSION v ON v.ID = g.VERS_ID WHERE g.VERS_ID = @versId AND g.RKV_KEY LIKE @key || '%' AND " &
                          StartsWithAny(ds, "g.RKV_KEY", gesId, parameters) & " ORDER BY g.RKV_KEY", parameters.ToArray())
     End Function
 

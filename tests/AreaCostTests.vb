@@ -60,7 +60,7 @@ Public Class AreaCostTests
 
   <Fact>
   Public Sub CostCentres_GiveTheRoundingGapToTheLargestShareAndMarkSeveral()
-    Dim host As New Host(Floor)
+    Dim host As New Host(Floor & "INSERT INTO QRR_RAUM (RKV_ID) VALUES ('000014-001-106-0003'); INSERT INTO T_FM_BELEGKOSTEN VALUES ('000014-001-106-0003', '12', 6, 100, NULL);")
     Dim result = host.Publish(Options(host), New KOSTDataProvider())
 
     Assert.Equal("**MB**", Host.Value(result, "000014-001-106-0001", "KOST"))
@@ -69,6 +69,7 @@ Public Class AreaCostTests
                  Host.Value(result, "000014-001-106-0001", "KOSTS2"))
     Assert.Equal("Vertrieb", Host.Value(result, "000014-001-106-0002", "KOST"))
     Assert.Equal("KSt0: 11 100.00% 30.00m2", Host.Value(result, "000014-001-106-0002", "KOSTS2"))
+    Assert.Equal("KSt0: 12 100.00%", Host.Value(result, "000014-001-106-0003", "KOSTS2"))
   End Sub
 
   <Fact>

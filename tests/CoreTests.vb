@@ -30,6 +30,17 @@ Public Class CoreTests
   End Sub
 
   <Fact>
+  Public Sub DoorSignsByDocument_CarryTheirColour()
+    Dim host As New Host(DoorSigns)
+    Dim session = host.Sink.CreateSession()
+    session.Publish(host.DocumentOptions({"49", "000014-001-106-0001"}))
+
+    Call New TuerSchildDataProvider().PublishData(session)
+
+    Assert.Equal("Blau", Host.Value(host.Sink.GetProperties(), "000014-001-106-0001", "TU_RCOLOR"))
+  End Sub
+
+  <Fact>
   Public Sub PublishProject_TakesFloorsAndElementsFromTheWebPlan()
     Dim host As New Host(DoorSigns & WebPlan)
     Dim session = host.Sink.CreateSession()
@@ -70,16 +81,19 @@ Public Class CoreTests
     options.XmlDoc.GraphDoc.GraphObjects.Clear()
     Assert.Same(session.GetElementsByGewerkID(49), session.GetElementsByGewerkID(49))
     Assert.Single(session.GetElementsByGewerkID(188))
+
+    session.Publish(host.DocumentOptions({"49", "R9"}))
+    Assert.Equal({"R9"}, session.GetElementsByGewerkID(49).Select(Function(o) o.RKVID))
   End Sub
 
   <Fact>
   Public Sub GetDefaultProperties_LeavesEmptyValuesOutUnlessAsked()
-    Dim host As New Host(WebPlan)
+    Dim host As New Host(WebPlan & "INSERT INTO T_WEBPLAN_ELEMENT VALUES ('6f1c2d3e-0000-4000-8000-000000000001', 7, '000014-001-106-0009', 'K1', '', 46, 'Typ=Tür');")
     Dim session = host.Sink.CreateSession()
     session.Publish(host.ProjectOptions(7))
 
-    Assert.Equal({"Farbe", "Leer"}, session.GetDefaultProperties(True)("K1").Select(Function(p) p.Name))
-    Assert.Equal({"Farbe"}, session.GetDefaultProperties(False)("K1").Select(Function(p) p.Name))
+    Assert.Equal({"Farbe", "Leer", "Typ"}, session.GetDefaultProperties(True)("K1").Select(Function(p) p.Name))
+    Assert.Equal({"Farbe", "Typ"}, session.GetDefaultProperties(False)("K1").Select(Function(p) p.Name))
     Assert.False(session.GetDefaultProperties(True).ContainsKey("K2"))
   End Sub
 

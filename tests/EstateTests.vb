@@ -91,6 +91,21 @@ Public Class EstateTests
   End Sub
 
   <Fact>
+  Public Sub Estates_ReadTheNamesAgainAfterARunThatFailedOnThem()
+    Dim host As New Host(Estates & "INSERT INTO T_GESCHOSS VALUES ('000014-001-105', NULL);")
+    Dim options = host.DocumentOptions({"49", "000014-001-106-0001"})
+    Dim session = host.Sink.CreateSession()
+    Dim provider As New LIGDataProvider()
+    session.Publish(options)
+    provider.PublishAll(session)
+    host.DS.ExecuteScript("UPDATE T_GESCHOSS SET NAME = 'UG' WHERE NAME IS NULL;")
+
+    provider.PublishAll(session)
+
+    Assert.Equal("EG", Host.Value(host.Sink.GetProperties(), "000014-001-106-0001", "LIG_GesName"))
+  End Sub
+
+  <Fact>
   Public Sub Parcels_NumberTheSectionsOfEachParcelInProjectMode()
     Dim host As New Host(Estates)
     Dim result = host.Publish(host.ProjectOptions(9), New LIGDataProvider())

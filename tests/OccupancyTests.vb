@@ -40,6 +40,9 @@ Public Class OccupancyTests
     Assert.Equal("**MB**", Host.Value(result, "000014-001-106-0001", "GBELEGAbt"))
     Assert.Equal("IT, HR, FI", Host.Value(result, "000014-001-106-0001", "GBELEGAbtsKurz"))
     Assert.Equal("Dir C", Host.Value(result, "000014-001-106-0001", "GBELEGDirektion"))
+
+    Dim denied As New Host(Floor & "INSERT INTO SEC_POLICY VALUES ('Belegungsmanagement_Bestand', NULL, 0, 0, 0);")
+    Assert.Null(Host.Value(Publish(denied), "000014-001-106-0001", "GBELEGAbt"))
   End Sub
 
   <Fact>
@@ -65,8 +68,9 @@ Public Class OccupancyTests
     provider.PublishGrobDelete("R2", session)
     provider.PublishAPDelete("R3", session)
     provider.RemoveInfo(session, "R4", BELDataProvider.InfoPublisherEnum.Grobbelegung)
+    provider.RemoveInfo(session, "R5", BELDataProvider.InfoPublisherEnum.AP)
 
-    Assert.Equal({"DBMan R1", "BELEGMan R2", "APMan R3", "BELEGMan R4", "APMan ", "APMan "},
+    Assert.Equal({"DBMan R1", "BELEGMan R2", "APMan R3", "BELEGMan R4", "APMan ", "APMan ", "APMan R5", "APMan ", "APMan "},
                  Host.Events.Select(Function(e) e.Sender & " " & e.Key))
     Assert.Equal(BELDataProvider.DataCollectorAdress, Host.Events(3).Receiver)
   End Sub

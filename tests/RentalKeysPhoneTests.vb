@@ -63,10 +63,11 @@ Public Class RentalKeysPhoneTests
 
   <Fact>
   Public Sub Rental_MasksRoomsAssignedMoreThanOnceForAType()
-    Dim host As New Host(Rooms & Rental)
+    Dim host As New Host(Rooms & Rental & "INSERT INTO T_MIET_MIETER_ZUW VALUES (12, 1, '20200101000000', '20301231000000'), (12, 2, '20200101000000', '20301231000000');")
     Dim result = host.Publish(Options(host), New MFDataProvider())
 
     Assert.Equal("Areal L", Host.Value(result, "000014-001-106-0002", "MFAreal-2"))
+    Assert.Equal({"Firma X", "Firma Y"}, Host.Value(result, "000014-001-106-0002", "MFMieter-2").Split("#"c).OrderBy(Function(m) m))
     Assert.Equal("keine Anzeige - Mehrfachzuweisung", Host.Value(result, "000014-001-106-0002", "MFDESC-2"))
     Assert.Equal("keine Anzeige - Mehrfachzuweisung", Host.Value(result, "000014-001-106-0001", "MFPAPreis-1"))
     Assert.Equal("Technik C", Host.Value(result, "000014-001-106-0003", "MFDESC-1"))
@@ -109,7 +110,28 @@ Public Class RentalKeysPhoneTests
 
     Dim result = host.Sink.GetProperties()
     Assert.Equal("max. Eigenschaftsanzahl (2) überschritten.", Host.Value(result, "000014-001-106-D01", "SMMaxCountExceeded"))
-    Assert.Null(Host.Value(result, "000014-001-106-D01", "Schlüssel2Schlüsselmanagement_Anlagenname_Hauptanlage"))
+    Assert.Equal("S2", Host.Value(result, "000014-001-106-D01", "Schlüssel2Schlüsselmanagement_Anlagenname_Hauptanlage"))
+  End Sub
+
+  <Fact>
+  Public Sub Keys_TellCylindersAndKeysApartByTheirWholeNumbers()
+    Dim host As New Host(Rooms & Keys & "INSERT INTO SM_ZYLINDER VALUES ('AZ1', 1, 'Nebentür', 'Mechanisch', '000014-001-106-D01');
+      INSERT INTO SM_SCHLUESSEL VALUES ('AS1', 1, 'Ersatz', 'Kurz, Kai'); INSERT INTO SM_SCHLIESST VALUES ('AZ1', 'S1'), ('Z1', 'AS1');")
+    Dim result = host.Publish(Options(host), New SMDataProvider())
+
+    Const Category As String = "Schlüsselmanagement_Anlagenname_Hauptanlage"
+    Assert.Equal("Z1", Host.Value(result, "000014-001-106-D01", "Zylindernr2Schluesselmanagement_Anlagenname_Hauptanlage"))
+    Assert.Equal({"Z1", "AS1", "S1"}, {"Zylindernr2Schluesselmanagement_Anlagenname_Hauptanlage", "Schlüssel2" & Category, "Schlüssel3" & Category}.
+                   Select(Function(n) Host.Value(result, "000014-001-106-0001", n)))
+  End Sub
+
+  <Fact>
+  Public Sub Keys_WithoutCylindersHandTheFloorsDoorsToTheRoomPass()
+    Dim host As New Host(Rooms & "INSERT INTO SM_ANLAGE VALUES (1, 'Hauptanlage', '000014');
+      INSERT INTO qrr_tuer VALUES ('000014-001-106-D01', '000014-001-106-0001', '000014-001-106-0002'); INSERT INTO QRR_LOCKABLE_ITEMS VALUES ('000014-001-106-L01', '000014-001-106-0003');")
+    Dim result = host.Publish(Options(host), New SMDataProvider())
+
+    Assert.Equal("'000014-001-106-D01','000014-001-106-L01'", Host.Value(result, "", "RBNR_I"))
   End Sub
 
   <Fact>
@@ -119,8 +141,18 @@ Public Class RentalKeysPhoneTests
 
     Assert.Equal({"TELVertKabel2", "TELVertKabel1", "TELVertNr", "TELVertNUTZUNG", "TELVertTSNR", "TELVertRBNR"}, result("000014-001-106-0001").Select(Function(p) p.Name))
     Assert.Equal({"K-12", "K-11"}, {"TELVertKabel2", "TELVertKabel1"}.Select(Function(n) Host.Value(result, "000014-001-106-0001", n)))
-    Assert.Equal({"TELVertKabel0"}, result("000014-001-106-0002").Select(Function(p) p.Name).Take(1))
-    Assert.Equal("1.03", Host.Value(result, "000014-001-106-0002", "TELVertRBNR"))
+    Assert.Equal({"TELVertKabel1"}, result("000014-001-106-0002").Select(Function(p) p.Name).Take(1))
+    Assert.Equal({"1.03", "Technik"}, {"TELVertRBNR", "TELVertNUTZUNG"}.Select(Function(n) Host.Value(result, "000014-001-106-0002", n)))
+  End Sub
+
+  <Fact>
+  Public Sub PhoneLines_ReadTheRoomsOfEveryPermittedFloor()
+    Dim host As New Host(Rooms & Lines & "INSERT INTO QRR_RAUM (RKV_ID, RAUMBUCHNUMMER, TUERSNR, NUTZUNG) VALUES ('000014-001-107-0001', '2.01', 'T4', 'Büro');
+      INSERT INTO t_umnt_verteiler VALUES ('000014-001', '1.03', '2.01', 'V1', 'K-31');")
+    Dim result = host.Publish(host.DocumentOptions({"49", "000014-001-106-0001"}, {"49", "000014-001-107-0001"}), New TELDataProvider())
+
+    Assert.Equal("K-11", Host.Value(result, "000014-001-106-0001", "TELVertKabel1"))
+    Assert.Equal("K-31", Host.Value(result, "000014-001-107-0001", "TELVertKabel1"))
   End Sub
 
   <Fact>
