@@ -234,12 +234,12 @@ Public Class DOXDataProvider
                         ' Keyed by the full RKVID, or by the name when RKVID is empty, not by
                         ' the ten-character prefix used above. Existing properties win here as
                         ' well.
-                        If PValsByKey.ContainsKey(IIf(plobj.RKVID <> String.Empty, plobj.RKVID, plobj.Name)) = False Then
-                            PValsByKey.Add(IIf(plobj.RKVID <> String.Empty, plobj.RKVID, plobj.Name), dbProps)
+                        If PValsByKey.ContainsKey(If(plobj.RKVID <> String.Empty, plobj.RKVID, CStr(plobj.Name))) = False Then
+                            PValsByKey.Add(If(plobj.RKVID <> String.Empty, plobj.RKVID, CStr(plobj.Name)), dbProps)
                         Else
                             For Each pvalName In dbProps.Keys
-                                If PValsByKey(IIf(plobj.RKVID <> String.Empty, plobj.RKVID, plobj.Name)).ContainsKey(pvalName) = False Then
-                                    PValsByKey(IIf(plobj.RKVID <> String.Empty, plobj.RKVID, plobj.Name)).Add(pvalName, dbProps(pvalName))
+                                If PValsByKey(If(plobj.RKVID <> String.Empty, plobj.RKVID, CStr(plobj.Name))).ContainsKey(pvalName) = False Then
+                                    PValsByKey(If(plobj.RKVID <> String.Empty, plobj.RKVID, CStr(plobj.Name))).Add(pvalName, dbProps(pvalName))
                                 End If
                             Next
                         End If

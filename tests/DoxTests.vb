@@ -53,6 +53,15 @@ Public Class DoxTests
   End Sub
 
   <Fact>
+  Public Sub GlobalPublishAll_InProjectModeKeysAnElementsFieldsByItsRoom()
+    Dim host As New Host(Elements & "INSERT INTO T_WEBPLAN VALUES ('00000000-0000-0000-0000-000000000009', 9);
+      INSERT INTO T_WEBPLAN_ELEMENT VALUES ('00000000-0000-0000-0000-000000000009', 9, '000014-001-106-0002', 'K2', 'H/SC/1', 49, '');")
+    Dim result = host.Publish(host.ProjectOptions(9), GlobalProvider())
+
+    Assert.Equal("weiß", Host.Value(result, "000014-001-106-0002", "DOX_FARBE"))
+  End Sub
+
+  <Fact>
   Public Sub Filters_LeaveOutOtherStatesUnknownTypesAndUnassignedHids()
     Dim host As New Host(Elements)
     Dim result = host.Publish(host.DocumentOptions({"49", "000014-001-106-0002"}, {"207", "", "H/XX/1", "78"}), GlobalProvider())
