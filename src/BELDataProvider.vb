@@ -1002,7 +1002,7 @@ Partial Public Class BELDataProvider
                     ' of 40 weekly hours: 50 gives "20 WSt.".
                     If IsNumeric(drow("BEXAUSM")) Then
                         If drow("BEXAUSM") > 0 Then
-                            WStLabel = Format((40 * drow("BEXAUSM")) / 100, "#").ToString & " WSt."
+                            WStLabel = Format((40 * drow("BEXAUSM")) / 100, "#") & " WSt."
                         End If
                     End If
                     Personen = Personen & drow("NAME").ToString & vbNewLine

@@ -147,7 +147,7 @@ Public Class BHFDataProvider
                 ' left(rkv_id,14) matches rows whose id starts with one of the selected
                 ' element ids.
                 Dim sql As String = "select * from t_em_energieflaechen a left join t_em_energieflaechen_bereiche b on a.bereichsid = b.autoid where left(rkv_id,14) in (" & session.GesIDsStr(True) & ") "
-                Dim q = From row As DataRow In session.DS.RunQuery(sql).Rows.Cast(Of Object)()
+                Dim q = From row As DataRow In session.DS.RunQuery(sql).Rows
                         Group By rkvid = row("RKV_Id") Into Group
 
                 Dim data As New Dictionary(Of String, String)
@@ -166,7 +166,7 @@ Public Class BHFDataProvider
 
                         ' A missing percent counts as "0", which also sets Zustand to "Nein".
                         Dim pc As String = IIf(IsDBNull(itm("percent")), "0", itm("percent").ToString)
-                        Dim pv As New PropertyValue("Prozent" & itm("Bereich").ToString, pc.ToString, "Prozent", itm("Bereich").ToString, "Prozent", GetType(String).FullName)
+                        Dim pv As New PropertyValue("Prozent" & itm("Bereich").ToString, pc, "Prozent", itm("Bereich").ToString, "Prozent", GetType(String).FullName)
                         Properties.Add(pv.Name, pv)
 
                         pv = New PropertyValue("Temperatur" & itm("Bereich").ToString, itm("Temperatur").ToString, "Temperatur", itm("Bereich").ToString, "Temperatur", GetType(String).FullName)
@@ -177,7 +177,7 @@ Public Class BHFDataProvider
 
                         ' pc is parsed with the current culture, so text it cannot read as a
                         ' number throws and ends the publish.
-                        If CDbl(pc.ToString) = 0 Then
+                        If CDbl(pc) = 0 Then
                             pv = New PropertyValue("Zustand" & itm("Bereich").ToString, "Nein", itm("Bereich").ToString, itm("Bereich").ToString, itm("Bereich").ToString, GetType(String).FullName)
                             Properties.Add(pv.Name, pv)
                         Else

@@ -132,7 +132,7 @@ Public Class BestDataProvider
                 ' Keyed by PNR. Two rows with the same PNR make ToDictionary throw, and
                 ' nothing is published.
                 Dim AllPersonsDic As Dictionary(Of String, DataRow) = DBlayerBest.SelectAllPersonsForPropertyPublish(session.DS) _
-                .Rows.Cast(Of Object).Select(Function(row As Object) CType(row, DataRow)) _
+                .Rows.Cast(Of DataRow)() _
                 .ToDictionary(Function(row As DataRow) CStr(row("PNR")), Function(row As DataRow) row)
 
                 For Each GraveRKVID In GraveIds

@@ -103,9 +103,7 @@ Public Class DOXDataProvider
                                     ElementProperties.Add(AssignedRkvid, New Dictionary(Of String, PropertyValue))
                                 End If
                                 Dim Elementrow As Dictionary(Of String, PropertyValue) = ElementProperties(AssignedRkvid)
-                                Dim props = From tField In colldefs.Values
-                                          Select tField
-                                For Each field In props.OrderBy(Function(tField) tField.DisplayName).ToList
+                                For Each field In colldefs.Values.OrderBy(Function(tField) tField.DisplayName).ToList
                                     ' The name is built from the field's value, so equal
                                     ' values collide. An "X" is appended until the name is
                                     ' free. Example: with "T_A" taken, the next is "T_AX",
@@ -154,9 +152,7 @@ Public Class DOXDataProvider
                             If elementTypeCategories IsNot Nothing AndAlso elementTypeCategories.ContainsKey(hidType) Then
                                 category = elementTypeCategories(hidType)
                             End If
-                            Dim props_prop = From tField In colldefs.Values
-                                      Select tField
-                            For Each field In props_prop.OrderBy(Function(tField) tField.DisplayName).ToList
+                            For Each field In colldefs.Values.OrderBy(Function(tField) tField.DisplayName).ToList
                                 If Not row.Table.Columns.Contains(field.Name) Then
                                     Continue For
                                 End If

@@ -207,7 +207,7 @@ Public Class KOSTDataProvider
 
             For Each kostarem In kostenroute
                 Dim firstRow As DataRow = kostarem.Group(0)
-                Dim rowWithMaxAnteil As DataRow = kostarem.Group.Select(Function(row As DataRow) row).OrderByDescending(Function(row As DataRow) row("PROZENT")).FirstOrDefault
+                Dim rowWithMaxAnteil As DataRow = kostarem.Group.OrderByDescending(Function(row As DataRow) row("PROZENT")).FirstOrDefault
 
                 ' The sum is compared exactly; if it differs from 100 only by floating-point
                 ' noise, the rounded diff is 0.0 and the row stays as it is.
@@ -233,7 +233,7 @@ Public Class KOSTDataProvider
                 ' three times, sum 9.99, areaDiff 0.01. Row("FLAECHE") finds the column
                 ' aliased flaeche because DataRow column lookup ignores case when the name is
                 ' unique. A room without an area counts 0 here and shows no area.
-                Dim area As Double = kostarem.Group.Select(Function(row As DataRow) Math.Round(If(IsDBNull(row("FLAECHE")), 0.0, CDbl(row("FLAECHE"))) / 100 * Math.Round(CDbl(row("PROZENT")), KostPrec), KostPrec)).Sum(Function(flaeche As Double) flaeche)
+                Dim area As Double = kostarem.Group.Select(Function(row As DataRow) Math.Round(If(IsDBNull(row("FLAECHE")), 0.0, CDbl(row("FLAECHE"))) / 100 * Math.Round(CDbl(row("PROZENT")), KostPrec), KostPrec)).Sum()
                 area = Math.Round(area, AreaPrec) 'if number has more than x digits after comma; then the sum is rounded too. this happens espacialy in the gui's, so the sum is incorrect too then
 
                 'Wenn der Raum ungerade aufgeteilt wurde, dann wurde der Diff der Kostenstelle zugeschlagen, die den größten Flächenanteil hat.

@@ -296,7 +296,7 @@ Public Class MFDataProvider
                     Dim pv As PropertyValue
 
                     'Areal Eigenschaft
-                    pv = New PropertyValue("MFAreal" + tsuffix, dicArealeByRkv(row("rkv_id") + "_" + row("MIET_TYP").ToString()).ToString(), PropDisplayNameArealName, proppref, "", GetType(String).FullName)
+                    pv = New PropertyValue("MFAreal" + tsuffix, dicArealeByRkv(row("rkv_id") + "_" + row("MIET_TYP").ToString()), PropDisplayNameArealName, proppref, "", GetType(String).FullName)
                     props.Add(pv.Name, pv)
                     ' Formatted with two decimals and the current culture's separators, e.g.
                     ' 1234.5 gives "1,234.50m²" under en-US.

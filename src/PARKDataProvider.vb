@@ -140,7 +140,7 @@ Public Class PARKDataProvider
                         ' Versions are looked up by the first 6 characters of the group id.
                         Dim tmpVersDT As DataTable = RKVView.FMVersionLayer.GetVersionBestandByBerIdAndRKVId(session.DS, _
                                                                                                            6, _
-                                                                            tmpRKVID.Substring(0, &H6))
+                                                                            tmpRKVID.Substring(0, 6))
 
                         ' Vorgang für Berechtigte GKP's
 
@@ -272,7 +272,7 @@ Public Class PARKDataProvider
                         ' Separators become line breaks, e.g. "A$$B$$" gives "A" & vbNewLine &
                         ' "B". TrimEnd removes every trailing "$", including any that end the last
                         ' name itself.
-                        UmNutzer = UmNutzer.TrimEnd(CChar("$")).Replace("$$", vbNewLine)
+                        UmNutzer = UmNutzer.TrimEnd("$"c).Replace("$$", vbNewLine)
                         pp = New PropertyValue(PKNutzerMB, UmNutzer, PDNutzerMB, ParkCat, "", typStr)
                         props.Add(pp.Name, pp)
                         ' The finished group must be sent under LastRowRKVID before it is
@@ -328,7 +328,7 @@ Public Class PARKDataProvider
                 props.Add(pp.Name, pp)
                 pp = New PropertyValue(PKVersId, dr("Version_ID").ToString, PDVersId, ParkCat, "", typStr)
                 props.Add(pp.Name, pp)
-                UmNutzer = UmNutzer.TrimEnd(CChar("$")).Replace("$$", vbNewLine)
+                UmNutzer = UmNutzer.TrimEnd("$"c).Replace("$$", vbNewLine)
                 pp = New PropertyValue(PKNutzerMB, UmNutzer, PDNutzerMB, ParkCat, "", typStr)
                 props.Add(pp.Name, pp)
                 ' RKVID equals LastRowRKVID at this point, since the last group ran to the end of

@@ -186,7 +186,7 @@ Public Class PropertyPublishSession
                 ' Every graph object must implement ISHGBase, or the cast throws during
                 ' enumeration. gewerkID 0 keeps all objects. The query is lazy and is enumerated
                 ' twice below.
-                Dim solutions As IEnumerable(Of ISHGBase) = Options.XmlDoc.GraphDoc.GraphObjects.Cast(Of Object).Select(Function(base) CType(base, ISHGBase)).Where(Function(base) base.GewerkID = gewerkID OrElse gewerkID = 0)
+                Dim solutions As IEnumerable(Of ISHGBase) = Options.XmlDoc.GraphDoc.GraphObjects.Cast(Of ISHGBase)().Where(Function(base) base.GewerkID = gewerkID OrElse gewerkID = 0)
                 If solutions IsNot Nothing AndAlso solutions.Count > 0 Then
                     For Each obj As ISHGBase In solutions
                         solutionObjects.Add(New PlanObject(obj))

@@ -103,16 +103,16 @@ Public Class PropertyValue
             Return m_Value
         End Get
         Set(ByVal value As Object)
-            m_Value = CType(value, Object)
+            m_Value = value
         End Set
     End Property
 
     Public Property Category() As String
         Get
-            Return (m_Category)
+            Return m_Category
         End Get
         Set(ByVal value As String)
-            m_Category = CType(value, String)
+            m_Category = value
         End Set
     End Property
     Public Property CategoryDisplayName() As String
@@ -125,16 +125,16 @@ Public Class PropertyValue
             End If
         End Get
         Set(ByVal value As String)
-            m_CategoryDisplayName = CType(value, String)
+            m_CategoryDisplayName = value
         End Set
     End Property
 
     Public Property DisplayName() As String
         Get
-            Return (m_DisplayName)
+            Return m_DisplayName
         End Get
         Set(ByVal value As String)
-            m_DisplayName = (value)
+            m_DisplayName = value
         End Set
     End Property
     Public ReadOnly Property Description() As String
@@ -179,7 +179,7 @@ Public Class PropertyValue
     <JsonIgnore()> _
     Public ReadOnly Property DataTypeName() As String
         Get
-            Return (m_DataType)
+            Return m_DataType
         End Get
     End Property
 
@@ -189,7 +189,7 @@ Public Class PropertyValue
     ''' </summary>
     <JsonIgnore()> Public Property Color() As Color
         Set(ByVal value As Color)
-            m_Color = CInt(value.ToArgb())
+            m_Color = value.ToArgb()
         End Set
         Get
             Return System.Drawing.Color.FromArgb(m_Color)
@@ -206,10 +206,10 @@ Public Class PropertyValue
 
     Public Property HatchStyle() As Integer
         Set(ByVal value As Integer)
-            m_HatchStyle = CInt(value)
+            m_HatchStyle = value
         End Set
         Get
-            Return CInt(m_HatchStyle)
+            Return m_HatchStyle
         End Get
     End Property
 
@@ -233,10 +233,10 @@ Public Class PropertyValue
 
     <JsonIgnore()> Public Property Converter() As Object
         Set(ByVal value As Object)
-            m_Converter = CType(value, Object)
+            m_Converter = value
         End Set
         Get
-            Return (m_Converter)
+            Return m_Converter
         End Get
     End Property
 

@@ -65,7 +65,7 @@ Public Function PublishData(ByVal session As PropertyPublishSession) As Integer 
    End Function
    Public Sub PublishIntern(ByVal session As PropertyPublishSession)
        If session.GesIds.Count > 0 Then
-		Dim DT As DataTable = FMSchluessel.GetSchliessanlage(session.DS, session.GesIds(0).Substring(0, 6).ToString)
+		Dim DT As DataTable = FMSchluessel.GetSchliessanlage(session.DS, session.GesIds(0).Substring(0, 6))
            If DT IsNot Nothing AndAlso DT.Rows.Count > 0 Then
                PublishAllInfo(CInt(DT.Rows(0)("id")), TORTERIO.PropertyService.Get(Of Integer)("RKVView.Schluesselmanagement.PublishMaxAnzahl", 0), session)
            End If
@@ -186,7 +186,7 @@ Public Function PublishData(ByVal session As PropertyPublishSession) As Integer 
                Next
            Else
                If InnenID <> String.Empty Then
-                   InnenID = InnenID.ToString.Replace("'", "")
+                   InnenID = InnenID.Replace("'", "")
                    Dim sql As String = "select RKV_id,ZU_RAUM_INNEN as INNEN,ZU_RAUM_AUSSEN as AUSSEN " + vbNewLine
                    sql += "from qrr_tuer " + vbNewLine
                    sql += " where  rkv_id  in (" + TuerIDs + ")" + vbNewLine
@@ -476,7 +476,7 @@ End Sub
    Public Function ReturnVersperrbareList() As List(Of Integer)
        Try
            Dim Keyfileterstring As String = "51,63,127,4001"
-           Dim filterlist As String() = Keyfileterstring.ToString.Split(","c)
+           Dim filterlist As String() = Keyfileterstring.Split(","c)
            Dim Keylist As New List(Of Integer)
            For Each Lstz As String In filterlist
                Dim valint As Integer = CInt(Lstz)
