@@ -243,7 +243,7 @@ Public Class KOSTDataProvider
                 For cntKost As Integer = 0 To kostarem.Group.Count - 1
                     Dim kostenRow As DataRow = kostarem.Group(cntKost)
 
-                    tempText += kostenRow("NAME").ToString & " (" & FormatNumber(CDbl(kostenRow("PROZENT")), 2) & "), "
+                    tempText += kostenRow("NAME").ToString & " (" & FormatNumber(CDbl(kostenRow("PROZENT")), KostPrec) & "), "
                     ' Only the largest-share row gets areaDiff, so the shown areas add up to
                     ' the whole area; in the example above it shows 3.34, all others get 0.0.
                     tempValue += vbNewLine & GetKostRowInfo(kostenRow, cntKost, If(kostenRow.Equals(rowWithMaxAnteil), areaDiff, 0.0))
@@ -308,8 +308,8 @@ Public Class KOSTDataProvider
     ''' </summary>
     Private Function GetKostRowInfo(ByVal dr As DataRow, ByVal Cnt As Integer, ByVal diffArea As Double) As String
         If Not IsDBNull(dr("PROZENT")) AndAlso Not IsDBNull(dr("FLAECHE")) Then
-            Dim area As Double = Math.Round(CDbl(dr("FLAECHE")) / 100 * Math.Round(CDbl(dr("PROZENT")), 2), 2) + diffArea
-            Return "KSt" & Cnt & ": " & dr("KOSTEN_ID") & " " & FormatNumber(CDbl(dr("PROZENT")), KostPrec) & "% " & FormatNumber(area, 2) & "m2"
+            Dim area As Double = Math.Round(CDbl(dr("FLAECHE")) / 100 * Math.Round(CDbl(dr("PROZENT")), KostPrec), KostPrec) + diffArea
+            Return "KSt" & Cnt & ": " & dr("KOSTEN_ID") & " " & FormatNumber(CDbl(dr("PROZENT")), KostPrec) & "% " & FormatNumber(area, AreaPrec) & "m2"
         Else
             If Not IsDBNull(dr("PROZENT")) Then
                 Return "KSt" & Cnt & ": " & dr("KOSTEN_ID") & " " & FormatNumber(CDbl(dr("PROZENT")), KostPrec) & "%"
