@@ -550,14 +550,14 @@ Partial Public Class BELDataProvider
         Try
             LogDebug(GetType(BELDataProvider), "PublishInfoDetailBeleg" & " Anzahl der Elemente:" & dt.Rows.Count.ToString)
             '21.01.08 -- AP_CNT auslesen und als dictionary speichern
-            Dim dictPyACades As New Dictionary(Of String, Integer)
+            Dim dictCadAPCount As New Dictionary(Of String, Integer)
             ' Workstation counts from CAD per room. When a ZU_RAUM_ID appears more than once, the
             ' first occurrence wins.
             For Each apRow As DataRow In dtApCount.Rows
                 Dim tempKey = apRow.Item("ZU_RAUM_ID")
                 Dim tempVal = apRow.Item("AP_CNT")
-                If Not dictPyACades.ContainsKey(tempKey) Then
-                    dictPyACades.Add(tempKey, tempVal)
+                If Not dictCadAPCount.ContainsKey(tempKey) Then
+                    dictCadAPCount.Add(tempKey, tempVal)
                 End If
             Next
             'Ervaltung der Daten aufgrund der MZ Objekt Id/Raum-ID
@@ -706,10 +706,10 @@ Partial Public Class BELDataProvider
                         Info = New PropertyValue("DBRaumTyp", drLast("RNAME").ToString, "Raumtyp ", "Detailbelegungsmanagement", "", GetType(System.String).FullName)
                         Daten.Add(Info.Name, Info)
                         '22.01.08 -- AP Anz aus CAD auf Raumebene
-                        If dictPyACades.ContainsKey(RAUM_ID_Last) Then
-                            Info = New PropertyValue("DBAPCntCAD", dictPyACades(RAUM_ID_Last), "AP anz. aus CAD ", "Detailbelegungsmanagement", "", GetType(System.String).FullName)
+                        If dictCadAPCount.ContainsKey(RAUM_ID_Last) Then
+                            Info = New PropertyValue("DBAPCntCAD", dictCadAPCount(RAUM_ID_Last), "AP anz. aus CAD ", "Detailbelegungsmanagement", "", GetType(System.String).FullName)
                             Daten.Add(Info.Name, Info)
-                            dictPyACades.Remove(RAUM_ID_Last)
+                            dictCadAPCount.Remove(RAUM_ID_Last)
                         End If
 
                         'ACHTUNG!!!!! Direktion wird nur von der letzten Zeile der MZ_ID dargestellt
@@ -811,17 +811,17 @@ Partial Public Class BELDataProvider
                 If AbteilungenHash.Count = 1 Then 'Eine Abteilung
                     ' With exactly one department, the enumerator's first entry is that
                     ' department. Current is a DictionaryEntry, read late-bound through Value.
-                    Dim tempInhimproved As IEnumerator = AbteilungenHash.GetEnumerator
-                    tempInhimproved.MoveNext()
-                    Info = New PropertyValue("DBAbteilungen", tempInhimproved.Current.Value, "Abteilungen", "Detailbelegungsmanagement", "", GetType(System.String).FullName)
+                    Dim tempInhaltEnum As IEnumerator = AbteilungenHash.GetEnumerator
+                    tempInhaltEnum.MoveNext()
+                    Info = New PropertyValue("DBAbteilungen", tempInhaltEnum.Current.Value, "Abteilungen", "Detailbelegungsmanagement", "", GetType(System.String).FullName)
                     Daten.Add(Info.Name, Info)
-                    Info = New PropertyValue("DBAbteilung", tempInhimproved.Current.Value, "Abteilung", "Detailbelegungsmanagement", "", GetType(System.String).FullName)
+                    Info = New PropertyValue("DBAbteilung", tempInhaltEnum.Current.Value, "Abteilung", "Detailbelegungsmanagement", "", GetType(System.String).FullName)
                     Daten.Add(Info.Name, Info)
-                    Dim tempInhaltLangimproved As IEnumerator = AbteilungenLangHash.GetEnumerator
-                    tempInhaltLangimproved.MoveNext()
-                    Info = New PropertyValue("DBAbteilungenLang", tempInhaltLangimproved.Current.Value, "Abteilungen Lang", "Detailbelegungsmanagement", "", GetType(System.String).FullName)
+                    Dim tempInhaltLangEnum As IEnumerator = AbteilungenLangHash.GetEnumerator
+                    tempInhaltLangEnum.MoveNext()
+                    Info = New PropertyValue("DBAbteilungenLang", tempInhaltLangEnum.Current.Value, "Abteilungen Lang", "Detailbelegungsmanagement", "", GetType(System.String).FullName)
                     Daten.Add(Info.Name, Info)
-                    Info = New PropertyValue("DBAbteilungLang", tempInhaltLangimproved.Current.Value, "Abteilung Lang", "Detailbelegungsmanagement", "", GetType(System.String).FullName)
+                    Info = New PropertyValue("DBAbteilungLang", tempInhaltLangEnum.Current.Value, "Abteilung Lang", "Detailbelegungsmanagement", "", GetType(System.String).FullName)
                     Daten.Add(Info.Name, Info)
                 ElseIf AbteilungenHash.Count > 0 Then
                     Dim tempInhalt(AbteilungenHash.Count - 1) As String
@@ -880,10 +880,10 @@ Partial Public Class BELDataProvider
                 Info = New PropertyValue("IPA_DSTNRK", drLast.Item("dstnrk").ToString, "IPA DSTNRK", "Detailbelegungsmanagement", "", GetType(System.String).FullName)
                 Daten.Add(Info.Name, Info)
                 '22.01.08 -- AP Anz aus CAD auf Raumebene
-                If dictPyACades.ContainsKey(RAUM_ID) Then
-                    Info = New PropertyValue("DBAPCntCAD", dictPyACades(RAUM_ID), "AP anz. aus CAD ", "Detailbelegungsmanagement", "", GetType(System.String).FullName)
+                If dictCadAPCount.ContainsKey(RAUM_ID) Then
+                    Info = New PropertyValue("DBAPCntCAD", dictCadAPCount(RAUM_ID), "AP anz. aus CAD ", "Detailbelegungsmanagement", "", GetType(System.String).FullName)
                     Daten.Add(Info.Name, Info)
-                    dictPyACades.Remove(RAUM_ID)
+                    dictCadAPCount.Remove(RAUM_ID)
                 End If
                 ' The last room is sent only when dt had rows. An empty dt goes straight to the
                 ' leftover CAD counts.
@@ -891,11 +891,11 @@ Partial Public Class BELDataProvider
             End If
             'restliche AP_Anz aus CAD. Jeder AP soll in der Liste mindestens 1 Mal vorkommen 
             'auch wenn in der detailbelegung keine Personen zugeordnet sind
-            For Each ky As String In dictPyACades.Keys
+            For Each ky As String In dictCadAPCount.Keys
                 ' A fresh dictionary for each room, so no earlier room's properties are sent with
                 ' it.
                 Daten = New Dictionary(Of String, PropertyValue)
-                Info = New PropertyValue("DBAPCntCAD", dictPyACades(ky), "AP anz. aus CAD ", "Detailbelegungsmanagement", "", GetType(System.String).FullName)
+                Info = New PropertyValue("DBAPCntCAD", dictCadAPCount(ky), "AP anz. aus CAD ", "Detailbelegungsmanagement", "", GetType(System.String).FullName)
                 Daten.Add(Info.Name, Info)
                 session.Sink.AddData(Me, ky, Daten)
             Next
@@ -943,11 +943,11 @@ Partial Public Class BELDataProvider
 
             ' "*** FREI ()", "AP_Belegt", "Nein"
 
-            Dim polteressPOs As List(Of PlanObject) = session.GetElementsByGewerkID(196)
+            Dim apPOs As List(Of PlanObject) = session.GetElementsByGewerkID(196)
             ' All elements of Gewerk 196 are first sent with APBelegt = "Nein". Desks found in dt
             ' are sent again below with APBelegt = "Ja".
-            If Not polteressPOs Is Nothing AndAlso polteressPOs.Count > 0 Then
-                For Each PO As PlanObject In polteressPOs
+            If Not apPOs Is Nothing AndAlso apPOs.Count > 0 Then
+                For Each PO As PlanObject In apPOs
                     Dim PD As New Dictionary(Of String, PropertyValue)
                     Dim PV As New PropertyValue("APBelegt", "Nein", "AP Belegt", "Arbeitsplatz", "", GetType(System.String).FullName)
                     PD.Add(PV.Name, PV)

@@ -49,16 +49,16 @@ Public Class BestDataProvider
     Friend Sub PublishTrees(session As PropertyPublishSession, TreeIds As List(Of String))
         Try
             Dim TreeIdsAdded = New HashSet(Of String)
-            Dim GraveIds = New List(Of PlanObject)
+            Dim Graves = New List(Of PlanObject)
 
             For Each Grave In session.GetElementsByGewerkID(500)
                 If TreeIds.Contains(Left(Grave.RKVID, 18)) AndAlso Not TreeIdsAdded.Contains(Grave.RKVID) Then
                     TreeIdsAdded.Add(Grave.RKVID)
-                    GraveIds.Add(Grave)
+                    Graves.Add(Grave)
                 End If
             Next
 
-            PublishAllInternal(session, GraveIds)
+            PublishAllInternal(session, Graves)
         Catch ex As Exception
             LogHandler.LogError(GetType(BestDataProvider), ex.ToString(), ex)
         End Try
@@ -74,7 +74,7 @@ Public Class BestDataProvider
                 Dim DataTable = GraveRows(session, Graves.Select(Function(Grave) Grave.RKVID).ToList())
                 ' One row per grave, in the order of Graves.
                 For i As Integer = 0 To Graves.Count - 1
-                    DataTable.Rows(i)("ISHGBase") = Graves(i)
+                    DataTable.Rows(i)("PlanObject") = Graves(i)
                 Next
 
                 ' Select() with no filter returns every row in insertion order.
@@ -88,7 +88,7 @@ Public Class BestDataProvider
 
     ''' <summary>
     ''' Builds one row per grave RKVID with its person lists, remaining term and, for trees,
-    ''' quality and species. The ISHGBase column is left for the caller to fill.
+    ''' quality and species. The PlanObject column is left for the caller to fill.
     ''' </summary>
     Friend Shared Function GraveRows(session As PropertyPublishSession, GraveIds As List(Of String)) As DataTable
             Dim DataTable = New DataTable
@@ -98,7 +98,7 @@ Public Class BestDataProvider
             DataTable.Columns.Add("Bestatteter")
             DataTable.Columns.Add("Qualitaet")
             DataTable.Columns.Add("Baumart")
-            DataTable.Columns.Add("ISHGBase", GetType(PlanObject))
+            DataTable.Columns.Add("PlanObject", GetType(PlanObject))
             DataTable.Columns.Add("Restlaufzeit", GetType(TimeSpan))
             ' MaxValue stays when no linked person row has both DATE_FROM and DATE_TO.
             DataTable.Columns.Item("Restlaufzeit").DefaultValue = TimeSpan.MaxValue
@@ -183,9 +183,9 @@ Public Class BestDataProvider
                     ' Quality and species are then looked up by the first 18 characters, so a
                     ' tree ID must be at least that long.
                     Dim KATEG As Integer = 0
-                    Dim splite = GraveID.Split("-")
-                    If splite.Length > 2 Then
-                        If Integer.TryParse(GraveID.Split("-")(2), KATEG) Then
+                    Dim IdParts = GraveID.Split("-")
+                    If IdParts.Length > 2 Then
+                        If Integer.TryParse(IdParts(2), KATEG) Then
                             If KATEG = 2 Then
                                 GraveRow("Qualitaet") = DBlayerBest.SelectBaumQualitaet(session.DS, GraveID.Substring(0, 18))
                                 GraveRow("Baumart") = DBlayerBest.SelectBaumart(session.DS, GraveID.Substring(0, 18))
@@ -205,17 +205,17 @@ Public Class BestDataProvider
     ''' </summary>
     Public Function PublishAll(session As PropertyPublishSession) As Integer Implements IElementsDataProvider.PublishAll
         Try
-            Dim TreeIdsAdded = New HashSet(Of String)
-            Dim GraveIds = New List(Of PlanObject)
+            Dim GraveIdsAdded = New HashSet(Of String)
+            Dim Graves = New List(Of PlanObject)
 
             For Each Grave In session.GetElementsByGewerkID({500, 502})
-                If Not TreeIdsAdded.Contains(Grave.RKVID) Then
-                    TreeIdsAdded.Add(Grave.RKVID)
-                    GraveIds.Add(Grave)
+                If Not GraveIdsAdded.Contains(Grave.RKVID) Then
+                    GraveIdsAdded.Add(Grave.RKVID)
+                    Graves.Add(Grave)
                 End If
             Next
 
-            PublishAllInternal(session, GraveIds)
+            PublishAllInternal(session, Graves)
         Catch ex As Exception
             LogHandler.LogError(GetType(BestDataProvider), ex.ToString(), ex)
         End Try
@@ -233,7 +233,7 @@ Public Class BestDataProvider
     ''' </summary>
     Public Function PublishData(session As PropertyPublishSession, data As System.Collections.IList) As Integer Implements IElementsDataProvider.PublishData
         For Each row As DataRow In data
-            Dim ISHGBase = CType(row("ISHGBase"), PlanObject)
+            Dim Grave = CType(row("PlanObject"), PlanObject)
             Dim ObjectID = CStr(row("RKV_ID"))
             Dim OIDs = row("RKV_ID").ToString.Split("-")
 
@@ -265,10 +265,10 @@ Public Class BestDataProvider
                     ValueDic.Add(PropVal.Name, PropVal)
                     ' Only Gewerk 500 and 502 get Reihe. Other Gewerk IDs in category "001"
                     ' get only Bereich and Spalte.
-                    If ISHGBase.GewerkID = 500 Then
+                    If Grave.GewerkID = 500 Then
                         PropVal = New PropertyValue("BEST_Reihe", CInt(OIDs(4)), "Reihe", ProvidedName, "Reihe", GetType(Integer).FullName)
                         ValueDic.Add(PropVal.Name, PropVal)
-                    ElseIf ISHGBase.GewerkID = 502 Then
+                    ElseIf Grave.GewerkID = 502 Then
                         ' For Gewerk 502 only the first three characters of part 4 are the
                         ' row. For example, "012" gives Reihe 12.
                         PropVal = New PropertyValue("BEST_Reihe", CInt(Left(OIDs(4), 3)), "Reihe", ProvidedName, "Reihe", GetType(Integer).FullName)

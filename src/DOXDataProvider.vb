@@ -209,16 +209,16 @@ Public Class DOXDataProvider
                     Dim dbProps As New Dictionary(Of String, PropertyValue)
                     Dim pidx = DOX.Framework.Core.DataElements.SelectElement(session.DS, New DOX.Framework.Core.HID(plobj.HID), "")
                     If pidx IsNot Nothing AndAlso session.Appspace.ObjectTypes.ContainsKey(pidx.TypeId) Then
-                        Dim couchDBDesc = DataElements.SelectFullElement(session.DS, session.Appspace, pidx)
+                        Dim elementRow = DataElements.SelectFullElement(session.DS, session.Appspace, pidx)
                         Dim colldefs = From field In session.Appspace.ObjectTypes(pidx.TypeId).Fields.Values
                                        Select field
                                        Where field.IsProperty
                                        Order By field.SortOrder
                         For Each field In colldefs
-                            If Not couchDBDesc.Table.Columns.Contains(field.Name) Then
+                            If Not elementRow.Table.Columns.Contains(field.Name) Then
                                 Continue For
                             End If
-                            Dim value As String = couchDBDesc(field.Name).ToString
+                            Dim value As String = elementRow(field.Name).ToString
                             If value Is Nothing Then
                                 value = ""
                             End If

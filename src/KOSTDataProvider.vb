@@ -199,20 +199,20 @@ Public Class KOSTDataProvider
             ' Shares are rounded to KostPrec before summing so the correction works on the
             ' values that are shown. Every row needs a PROZENT value, because CDbl throws on
             ' DBNull and this method catches nothing.
-            Dim kostenroute = From row As DataRow In data
+            Dim kostenGruppen = From row As DataRow In data
                               Group By RKV_ID = row("RKV_ID") Into Group, sumKstRound = Sum(Math.Round(CDbl(row("PROZENT")), KostPrec))
                               Select Group, rkvid = RKV_ID, sumKstRound
                               Order By rkvid, sumKstRound
 
 
-            For Each kostarem In kostenroute
-                Dim firstRow As DataRow = kostarem.Group(0)
-                Dim rowWithMaxAnteil As DataRow = kostarem.Group.OrderByDescending(Function(row As DataRow) row("PROZENT")).FirstOrDefault
+            For Each kostenGruppe In kostenGruppen
+                Dim firstRow As DataRow = kostenGruppe.Group(0)
+                Dim rowWithMaxAnteil As DataRow = kostenGruppe.Group.OrderByDescending(Function(row As DataRow) row("PROZENT")).FirstOrDefault
 
                 ' The sum is compared exactly; if it differs from 100 only by floating-point
                 ' noise, the rounded diff is 0.0 and the row stays as it is.
-                If kostarem.sumKstRound <> 100.0 Then
-                    Dim diff = Math.Round(100 - kostarem.sumKstRound, KostPrec)
+                If kostenGruppe.sumKstRound <> 100.0 Then
+                    Dim diff = Math.Round(100 - kostenGruppe.sumKstRound, KostPrec)
                     ' The rounding gap goes to the row with the largest raw share, and PROZENT
                     ' is changed in the table itself, so the texts and areas below see the
                     ' corrected value. Example: three rows of 33.333 round to 33.33 each, sum
@@ -233,15 +233,15 @@ Public Class KOSTDataProvider
                 ' three times, sum 9.99, areaDiff 0.01. Row("FLAECHE") finds the column
                 ' aliased flaeche because DataRow column lookup ignores case when the name is
                 ' unique. A room without an area counts 0 here and shows no area.
-                Dim area As Double = kostarem.Group.Select(Function(row As DataRow) Math.Round(If(IsDBNull(row("FLAECHE")), 0.0, CDbl(row("FLAECHE"))) / 100 * Math.Round(CDbl(row("PROZENT")), KostPrec), KostPrec)).Sum()
+                Dim area As Double = kostenGruppe.Group.Select(Function(row As DataRow) Math.Round(If(IsDBNull(row("FLAECHE")), 0.0, CDbl(row("FLAECHE"))) / 100 * Math.Round(CDbl(row("PROZENT")), KostPrec), KostPrec)).Sum()
                 area = Math.Round(area, AreaPrec) 'if number has more than x digits after comma; then the sum is rounded too. this happens espacialy in the gui's, so the sum is incorrect too then
 
                 'Wenn der Raum ungerade aufgeteilt wurde, dann wurde der Diff der Kostenstelle zugeschlagen, die den größten Flächenanteil hat.
                 'Die Flächen Rundungsdifferenzen wurden schon im Code berücksichtigt. Also einfach die Prozentdifferenzen berücksichtigen.
                 Dim areaDiff As Double = If(IsDBNull(firstRow("FLAECHE")), 0.0, Math.Round(firstRow("FLAECHE") - area, AreaPrec))
 
-                For cntKost As Integer = 0 To kostarem.Group.Count - 1
-                    Dim kostenRow As DataRow = kostarem.Group(cntKost)
+                For cntKost As Integer = 0 To kostenGruppe.Group.Count - 1
+                    Dim kostenRow As DataRow = kostenGruppe.Group(cntKost)
 
                     tempText += kostenRow("NAME").ToString & " (" & FormatNumber(CDbl(kostenRow("PROZENT")), KostPrec) & "), "
                     ' Only the largest-share row gets areaDiff, so the shown areas add up to
@@ -261,7 +261,7 @@ Public Class KOSTDataProvider
                 tempKostenID = tempKostenID.TrimEnd(", ".ToCharArray)
 
                 ' A single cost centre shows its name; several show the fixed marker.
-                Dim pValue As New PropertyValue("KOST", If(kostarem.Group.Count = 1, firstRow("NAME"), "**MB**"), "Kostenstelle", "Kostenstellenmanagement", "", GetType(String).FullName)
+                Dim pValue As New PropertyValue("KOST", If(kostenGruppe.Group.Count = 1, firstRow("NAME"), "**MB**"), "Kostenstelle", "Kostenstellenmanagement", "", GetType(String).FullName)
                 thisKostenValues.Add(pValue.Name, pValue)
                 pValue = New PropertyValue("KOSTS", tempText, ProvidedNameConst, "Kostenstellenmanagement", "", GetType(String).FullName)
                 thisKostenValues.Add(pValue.Name, pValue)
@@ -290,7 +290,7 @@ Public Class KOSTDataProvider
                 thisKostenValues.Add(pValue.Name, pValue)
 
                 ' One AddData call per RKV_ID group, keyed by the RKV_ID text.
-                session.Sink.AddData(Me, CStr(kostarem.rkvid), thisKostenValues)
+                session.Sink.AddData(Me, CStr(kostenGruppe.rkvid), thisKostenValues)
             Next
 
             session.Sink.PublishInformation("Eigenschaftenfärbung", "KOSTMan", Nothing, Nothing)

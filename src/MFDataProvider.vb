@@ -82,7 +82,7 @@ Public Class MFDataProvider
         Try
             ' With GesIds Nothing or empty, nothing is queried and the function returns 0.
             If session.GesIds?.Count > 0 Then
-                Dim uniqueGuiList As String = FMCommon.ToX14DateNulled(session.Options.SysTime)
+                Dim cutTime As String = FMCommon.ToX14DateNulled(session.Options.SysTime)
                 Dim vuid As Guid = Guid.Empty
 
                 Dim sql As String = "select  distinct ASG.[KEY] AS RKV_ID,Areal.NAME as ArealName, IsNull(Mieter.Name,'(kein Mieter)') As Mieter, mieter.mieter_id, " & vbCrLf
@@ -144,7 +144,7 @@ Public Class MFDataProvider
                 ' lists in PublishData.
                 sql = sql & "order by RKV_ID, MIET_TYP" & vbCrLf
 
-                Dim dt As DataTable = session.DS.RunQuery(sql, New Common.DbParameter() {session.DS.GetNewParameter("@cutime", uniqueGuiList), session.DS.GetNewParameter("@vuid", vuid)})
+                Dim dt As DataTable = session.DS.RunQuery(sql, New Common.DbParameter() {session.DS.GetNewParameter("@cutime", cutTime), session.DS.GetNewParameter("@vuid", vuid)})
 
                 Return PublishData(session, dt.Select())
             End If
@@ -207,20 +207,20 @@ Public Class MFDataProvider
             Dim dicArealeByRkv As New Dictionary(Of String, String)
             Dim dicMieterByRkv As New Dictionary(Of String, String)
             Dim MieterIdsByRkv As New List(Of String)
-            Dim ArealNeByRkv As New List(Of String)
+            Dim ArealNamesByRkv As New List(Of String)
             Dim listOfRkv As New HashSet(Of String)
 
             ' Counts cover every room in GesIds, not only the rows passed in data.
-            Dim dics = GetMultiAssignes(session.DS, session.GesIDsStr(True), vuid)
+            Dim multiAssigns = GetMultiAssignes(session.DS, session.GesIDsStr(True), vuid)
 
             ' Marker shown instead of description, remark and prices when a room is assigned
             ' several times for one type.
             Dim notAnzeigen = "keine Anzeige - Mehrfachzuweisung"
             'Mietarealtypes holen
             Dim MietArealTypesDict As New Dictionary(Of Integer, String)
-            Dim dtMatt = FMMiete.GetMietArealTypes(session.DS)
-            If dtMatt?.Rows.Count > 0 Then
-                For Each t In dtMatt.Rows
+            Dim dtMietArealTypes = FMMiete.GetMietArealTypes(session.DS)
+            If dtMietArealTypes?.Rows.Count > 0 Then
+                For Each t In dtMietArealTypes.Rows
                     ' MIET_TYP_ID must be unique: a duplicate makes Add throw, and the catch
                     ' below ends the whole publish.
                     MietArealTypesDict.Add(t("MIET_TYP_ID"), t("Name").ToString)
@@ -234,13 +234,13 @@ Public Class MFDataProvider
             For Each row As DataRow In data
                 Dim key As String = row("rkv_id").ToString + "_" + row("MIET_TYP").ToString
                 If dicArealeByRkv.ContainsKey(key) Then
-                    If Not ArealNeByRkv.Contains(row("Arealname") & "-" & key) Then
-                        ArealNeByRkv.Add(row("arealname").ToString + "-" + key)
+                    If Not ArealNamesByRkv.Contains(row("Arealname") & "-" & key) Then
+                        ArealNamesByRkv.Add(row("arealname").ToString + "-" + key)
                         dicArealeByRkv(key) = row("arealname").ToString & "#" & dicArealeByRkv(key)
                     End If
                 Else
                     dicArealeByRkv.Add(key, row("arealname").ToString)
-                    ArealNeByRkv.Add(row("arealname").ToString + "-" + key)
+                    ArealNamesByRkv.Add(row("arealname").ToString + "-" + key)
                 End If
                 If dicMieterByRkv.ContainsKey(key) Then
                     If Not MieterIdsByRkv.Contains(row("mieter_id") & "-" & key) Then
@@ -277,7 +277,7 @@ Public Class MFDataProvider
                     ' True when the room has more than one assignment of this area type.
                     ' Description, remark and price fields below then show the marker text
                     ' instead. The key must exist in the counts, or the lookup throws.
-                    Dim Multi = dics(row("rkv_id") + "_" + row("MIET_TYP").ToString) > 1
+                    Dim Multi = multiAssigns(row("rkv_id") + "_" + row("MIET_TYP").ToString) > 1
 
                     ' Property names must be unique within a room. The suffix separates area
                     ' types and, for versioned partial areas, versions: "-3", or "-3-" plus

@@ -477,9 +477,9 @@ Public Class TuerSchildDataProvider
     Public Function PublishData(ByVal session As PropertyPublishSession, ByVal data As System.Collections.IList) As Integer Implements IElementsDataProvider.PublishData
         ' The colouring request below is sent only when at least one row was published.
         If data.Count > 0 Then
-            Dim KinoId As String = String.Empty
+            Dim RkvId As String = String.Empty
             For Each dr As DataRow In data
-                KinoId = dr("RKV_ID")
+                RkvId = dr("RKV_ID")
                 Dim props As New Dictionary(Of String, PropertyValue)
                 ' Every row is sent on its own. Several rows with the same RKV_ID send several
                 ' property sets for that id.
@@ -489,7 +489,7 @@ Public Class TuerSchildDataProvider
                 props.Add(prop.Name, prop)
                 prop = New PropertyValue("TU_RCOLOR", dr("COLOR_NAME").ToString, "Raumfarbe", "Erweiterte Raumbezeichnungen", "", GetType(String).FullName)
                 props.Add(prop.Name, prop)
-                session.Sink.AddData(Me, KinoId, props)
+                session.Sink.AddData(Me, RkvId, props)
             Next
             'propertyfärbung anstoßen
             session.Sink.PublishInformation("Eigenschaftenfärbung", "KOSTMan", Nothing, Nothing)

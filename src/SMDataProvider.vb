@@ -96,8 +96,7 @@ Public Function PublishData(ByVal session As PropertyPublishSession) As Integer 
 		Dim dicSchl As New Dictionary(Of String, String)
 		Dim lastinnenid As String = ""
            Dim propertycat As String = ""
-           Dim key As List(Of Integer) = New List(Of Integer)
-           key = ReturnVersperrbareList()
+           Dim versperrbareGewerke As List(Of Integer) = ReturnVersperrbareList()
            Dim dicExd As Dictionary(Of String, Integer) = New Dictionary(Of String, Integer)
            propertycat = m_SMCategory
 
@@ -282,19 +281,19 @@ Public Function PublishData(ByVal session As PropertyPublishSession) As Integer 
                'Ablauf:
                '1. als Enumlist alle versperrbaren Gewerken zusammenstellen
                '2. alle Versperrbaren holen und prüfen, ob bereits ein Zylinder zugewiesen wurde
-               Dim enu As List(Of Integer) = New List(Of Integer)
-               If key?.Count > 0 Then
-                   enu.AddRange(key)
+               Dim gewerkIds As List(Of Integer) = New List(Of Integer)
+               If versperrbareGewerke?.Count > 0 Then
+                   gewerkIds.AddRange(versperrbareGewerke)
                End If
-               If Not enu.Contains(46) Then
-                   enu.Add(46)
+               If Not gewerkIds.Contains(46) Then
+                   gewerkIds.Add(46)
                End If
-               If Not enu.Contains(47) Then
-                   enu.Add(47)
+               If Not gewerkIds.Contains(47) Then
+                   gewerkIds.Add(47)
                End If
-               Dim a As List(Of PlanObject) = session.GetElementsByGewerkID(enu.ToArray)
-               If a?.Count > 0 Then
-                   For Each po As PlanObject In a
+               Dim versperrbare As List(Of PlanObject) = session.GetElementsByGewerkID(gewerkIds.ToArray)
+               If versperrbare?.Count > 0 Then
+                   For Each po As PlanObject In versperrbare
                        If Not po Is Nothing Then
                            If Not dicExd.ContainsKey(po.RKVID) Then
                                DicValues = New Dictionary(Of String, PropertyValue)
@@ -335,11 +334,11 @@ End Sub
            Dim RaumID As String = session.GesIds(0).Substring(0, 6)
 
            If RaumID <> String.Empty Then
-               Dim dr1 As DataTable = FMSchluessel.SelectSchluesselZuRaum(session.DS, SAID, RaumID, RaumID, True)
+               Dim dtSchluessel As DataTable = FMSchluessel.SelectSchluesselZuRaum(session.DS, SAID, RaumID, RaumID, True)
                'AllInfo bei Raumsuche
                'Status/Flag in Session setzen, solange publiziert wird
                TORTERIO.SessionService.Set(CStr(True), False)
-               PublishInfo(dr1, "", PublishMaxAnzahl, session)
+               PublishInfo(dtSchluessel, "", PublishMaxAnzahl, session)
 
                'Alle TuerIds holen
                Dim TuerEx As String = ""
@@ -360,7 +359,7 @@ End Sub
                TuerIDsListe = TuerIDsListe.TrimEnd(","c)
                'Die Raum Punkte werden hier gesetzt
                'Parameter MaximalAnzahlPropertys durchschleifen
-               PublishInfoRaum(dr1, TuerIDsListe, PublishMaxAnzahl, session)
+               PublishInfoRaum(dtSchluessel, TuerIDsListe, PublishMaxAnzahl, session)
            End If
            session.Sink.PublishInformation("Eigenschaftenfärbung", "SMMan", Nothing, Nothing)
        Catch ex As Exception
@@ -380,7 +379,7 @@ End Sub
            Dim pi As Integer = 1
            Dim lastZylinderNr As String = ""
            Dim lastSchluesselNr As String = ""
-           Dim lastAenderung As String = ""
+           Dim propertycat As String = ""
 
            Dim dicExd As Dictionary(Of String, Integer) = New Dictionary(Of String, Integer)
 
@@ -395,7 +394,7 @@ End Sub
 
            DicValues = New Dictionary(Of String, PropertyValue)
 
-           lastAenderung = m_SMCategory
+           propertycat = m_SMCategory
 
            For Each DR As DataRow In dt.Rows
                ZaehlerAnzahlExd = ZaehlerAnzahlExd + 1
@@ -415,7 +414,7 @@ End Sub
                        lastZylinderNr = ""
                        lastSchluesselNr = ""
                    End If
-                   lastAenderung = m_SMCategory & "_Anlagenname_" & DR("anlagenname").ToString
+                   propertycat = m_SMCategory & "_Anlagenname_" & DR("anlagenname").ToString
 
                    InnenID = DR("innen").ToString
 
@@ -431,21 +430,21 @@ End Sub
 
                        tempTuerAnwesend = DR("zylinder_nr").ToString
 
-                       pv = New PropertyValue("Zylinderbesch" & zi & lastAenderung, IIf(IsDBNull(DR("zyl_name")), "keine Zuweisung", DR("zyl_name")), m_ZylNameDesc, lastAenderung, m_ZylTuerDesc, p_DataType)
+                       pv = New PropertyValue("Zylinderbesch" & zi & propertycat, IIf(IsDBNull(DR("zyl_name")), "keine Zuweisung", DR("zyl_name")), m_ZylNameDesc, propertycat, m_ZylTuerDesc, p_DataType)
                        DicValues.Add(pv.Name, pv)
-                       pv = New PropertyValue("Zylindernr" & zi & lastAenderung.Replace("ü", "ue"), IIf(IsDBNull(DR("zylinder_nr")), "keine Zuweisung", DR("zylinder_nr")), m_ZylName, lastAenderung, m_ZylTuerDesc, p_DataType)
+                       pv = New PropertyValue("Zylindernr" & zi & propertycat.Replace("ü", "ue"), IIf(IsDBNull(DR("zylinder_nr")), "keine Zuweisung", DR("zylinder_nr")), m_ZylName, propertycat, m_ZylTuerDesc, p_DataType)
                        DicValues.Add(pv.Name, pv)
                    End If
                    If Not (", " & lastSchluesselNr).Contains(", " & DR("schluessel_nr").ToString & ", ") OrElse DR("schluessel_nr").ToString = String.Empty Then
-                       pv = New PropertyValue("Schlüsselbes" & zi & lastAenderung, IIf(IsDBNull(DR("schl_name")), "keine Zuweisung", DR("schl_name")), m_KeyNameDesc, lastAenderung, m_KeyTuerDesc, p_DataType)
+                       pv = New PropertyValue("Schlüsselbes" & zi & propertycat, IIf(IsDBNull(DR("schl_name")), "keine Zuweisung", DR("schl_name")), m_KeyNameDesc, propertycat, m_KeyTuerDesc, p_DataType)
                        DicValues.Add(pv.Name, pv)
                        lastSchluesselNr = lastSchluesselNr & DR("schluessel_nr").ToString & ", "
-                       pv = New PropertyValue("Schlüssel" & zi & lastAenderung, IIf(IsDBNull(DR("schluessel_nr")), "keine Zuweisung", DR("schluessel_nr")), m_KeyName, lastAenderung, m_KeyTuerDesc, p_DataType)
+                       pv = New PropertyValue("Schlüssel" & zi & propertycat, IIf(IsDBNull(DR("schluessel_nr")), "keine Zuweisung", DR("schluessel_nr")), m_KeyName, propertycat, m_KeyTuerDesc, p_DataType)
                        DicValues.Add(pv.Name, pv)
                    End If
 
                    If Not IsDBNull(DR("ident")) Then
-                       pv = New PropertyValue("Person" & pi & lastAenderung, IIf(IsDBNull(DR("ident")), "keine Zuweisung", DR("ident")), m_PersDisplayName & " " & pi, lastAenderung, m_PersDesc, p_DataType)
+                       pv = New PropertyValue("Person" & pi & propertycat, IIf(IsDBNull(DR("ident")), "keine Zuweisung", DR("ident")), m_PersDisplayName & " " & pi, propertycat, m_PersDesc, p_DataType)
                        DicValues.Add(pv.Name, pv)
                        pi = pi + 1
                    End If
@@ -457,13 +456,13 @@ End Sub
                    pv = New PropertyValue("RBNR_I", IIf(IsDBNull(TuerIDs), "keine Zuweisung", TuerIDs), "RBNR", "Schlüsselrauminformation (INNEN)", "RBNR", p_DataType)
                    DicValues.Add(pv.Name, pv)
                Else
-                   pv = New PropertyValue("Zylindername", "keine Zuweisung", m_ZylName, lastAenderung, m_ZylTuerDesc, p_DataType)
+                   pv = New PropertyValue("Zylindername", "keine Zuweisung", m_ZylName, propertycat, m_ZylTuerDesc, p_DataType)
                    DicValues.Add(pv.Name, pv)
                End If
            End If
 
            session.Sink.AddData(Me, InnenID, DicValues)
-           session.Sink.PublishInformation("Eigenschaftenfärbung", "SMMan" & lastAenderung, Nothing, Nothing)
+           session.Sink.PublishInformation("Eigenschaftenfärbung", "SMMan" & propertycat, Nothing, Nothing)
        Catch ex As Exception
            LogHandler.LogError(GetType(SMDataProvider), "Fehler beim Publizieren der Eigenschaften! (SMDataProvider)" & vbNewLine & ex.Message, ex)
        End Try

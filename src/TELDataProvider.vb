@@ -57,26 +57,26 @@ Public Class TELDataProvider
         If strGesIds <> String.Empty Then
           ' The table variable maps book numbers to RKV_IDs. This lets the distributor table be
           ' joined twice: once for the distributor's own room and once for the room it serves.
-          Dim sqlWhereTEL As String = " declare @tabRBNR_to_RKV_ID table (RAUMBUCHNUMMER nvarchar(300),RKV_ID  nvarchar(300),TUERSNR  nvarchar(300), NUTZUNG nvarchar(400))" & vbCrLf
-          sqlWhereTEL &= "insert into @tabRBNR_to_RKV_ID (RAUMBUCHNUMMER,RKV_ID,TUERSNR,NUTZUNG)" & vbCrLf
-          sqlWhereTEL &= "select RAUMBUCHNUMMER, RKV_ID, TUERSNR, NUTZUNG" & vbCrLf
-          sqlWhereTEL &= "from QRR_RAUM" & vbCrLf
-          sqlWhereTEL &= "where left(rkv_id,14) in (" & strGesIds & ")" & vbCrLf
-          sqlWhereTEL &= "Select distinct" & vbCrLf
-          sqlWhereTEL &= "vert.VERT_VerteilerNr, vert.VERT_Kabel, qrr_vert.RAUMBUCHNUMMER As RBNR_VERT, qrr_vert.TUERSNR As TSNR_VERT, qrr_vert.NUTZUNG As NU_VERT," & vbCrLf
-          sqlWhereTEL &= "qrr.RKV_ID, qrr_vert.RKV_ID As rkv_id_vert" & vbCrLf
-          sqlWhereTEL &= "from t_umnt_verteiler As vert" & vbCrLf
+          Dim sqlTEL As String = " declare @tabRBNR_to_RKV_ID table (RAUMBUCHNUMMER nvarchar(300),RKV_ID  nvarchar(300),TUERSNR  nvarchar(300), NUTZUNG nvarchar(400))" & vbCrLf
+          sqlTEL &= "insert into @tabRBNR_to_RKV_ID (RAUMBUCHNUMMER,RKV_ID,TUERSNR,NUTZUNG)" & vbCrLf
+          sqlTEL &= "select RAUMBUCHNUMMER, RKV_ID, TUERSNR, NUTZUNG" & vbCrLf
+          sqlTEL &= "from QRR_RAUM" & vbCrLf
+          sqlTEL &= "where left(rkv_id,14) in (" & strGesIds & ")" & vbCrLf
+          sqlTEL &= "Select distinct" & vbCrLf
+          sqlTEL &= "vert.VERT_VerteilerNr, vert.VERT_Kabel, qrr_vert.RAUMBUCHNUMMER As RBNR_VERT, qrr_vert.TUERSNR As TSNR_VERT, qrr_vert.NUTZUNG As NU_VERT," & vbCrLf
+          sqlTEL &= "qrr.RKV_ID, qrr_vert.RKV_ID As rkv_id_vert" & vbCrLf
+          sqlTEL &= "from t_umnt_verteiler As vert" & vbCrLf
           ' Distributor room: Lieg_ID must equal the first 10 characters of the room's RKV_ID,
           ' and the book number must equal VERT_RBNrVerteiler.
-          sqlWhereTEL &= "inner join @tabRBNR_to_RKV_ID As qrr_vert On vert.Lieg_ID = LEFT(qrr_vert.rkv_id,10) And vert.VERT_RBNrVerteiler = qrr_vert.RAUMBUCHNUMMER" & vbCrLf
+          sqlTEL &= "inner join @tabRBNR_to_RKV_ID As qrr_vert On vert.Lieg_ID = LEFT(qrr_vert.rkv_id,10) And vert.VERT_RBNrVerteiler = qrr_vert.RAUMBUCHNUMMER" & vbCrLf
           ' Served room: any RKV_ID that starts with Lieg_ID and whose book number equals
           ' VERT_RBNr.
-          sqlWhereTEL &= "inner join @tabRBNR_to_RKV_ID As qrr On qrr.rkv_id Like vert.Lieg_ID + '%' and vert.VERT_RBNr = qrr.RAUMBUCHNUMMER" & vbCrLf
+          sqlTEL &= "inner join @tabRBNR_to_RKV_ID As qrr On qrr.rkv_id Like vert.Lieg_ID + '%' and vert.VERT_RBNr = qrr.RAUMBUCHNUMMER" & vbCrLf
           ' Ordering by rkv_id is required, because PublishData groups consecutive rows.
           ' Unsorted rows would split one room into several publishes.
-          sqlWhereTEL &= "order by qrr.rkv_id, vert.VERT_VerteilerNr , vert.VERT_Kabel"
+          sqlTEL &= "order by qrr.rkv_id, vert.VERT_VerteilerNr , vert.VERT_Kabel"
 
-          Dim data As DataTable = session.DS.RunQuery(sqlWhereTEL)
+          Dim data As DataTable = session.DS.RunQuery(sqlTEL)
           Me.PublishData(session, data.Select)
         End If
       End If
@@ -103,7 +103,7 @@ Public Class TELDataProvider
       Dim RKV_ID As String = Nothing
       Dim cur_vals As New Dictionary(Of String, PropertyValue)
       Dim pv As PropertyValue
-      Dim counteralt As Integer = 0
+      Dim kabelCounter As Integer = 0
 
       ' Row 0 seeds the first dictionary. Its cable is added by the loop, because curRKV_ID
       ' equals row 0's id on the first pass.
@@ -124,15 +124,15 @@ Public Class TELDataProvider
         ' Cables are numbered from 1 in every room: the counter goes up before use and is set
         ' to 1 for a new room's first cable. Example: room A with 3 rows gives Kabel1 to Kabel3,
         ' and room B with 2 rows gives Kabel1 and Kabel2.
-        counteralt = counteralt + 1
+        kabelCounter = kabelCounter + 1
         'wenn neue RKV_ID
         If curRKV_ID <> RKV_ID Then
 
           ' aktuelle Values melden
-          PubishReverse(session, cur_vals, curRKV_ID)
+          PublishReverse(session, cur_vals, curRKV_ID)
 
           cur_vals = New Dictionary(Of String, PropertyValue)
-          counteralt = 1
+          kabelCounter = 1
           pv = New PropertyValue("TELVertRBNR", row("RBNR_Vert").ToString, "Verteiler Raumbuchnummer", Category, "", GetType(String).FullName)
           cur_vals.Add(pv.Name, pv)
           pv = New PropertyValue("TELVertTSNR", row("TSNR_Vert").ToString, "Verteiler Türschildnummer", Category, "", GetType(String).FullName)
@@ -142,14 +142,14 @@ Public Class TELDataProvider
           pv = New PropertyValue("TELVertNr", row("VERT_VerteilerNr").ToString, "Verteilernummer", Category, "", GetType(String).FullName)
           cur_vals.Add(pv.Name, pv)
 
-          pv = New PropertyValue("TELVertKabel" & CStr(counteralt), row("VERT_Kabel").ToString, "Verteilerkabel", Category, "", GetType(String).FullName)
+          pv = New PropertyValue("TELVertKabel" & CStr(kabelCounter), row("VERT_Kabel").ToString, "Verteilerkabel", Category, "", GetType(String).FullName)
           cur_vals.Add(pv.Name, pv)
 
 
         Else
           ' Dictionary.Add throws on a duplicate name. The counter rises on every row within a
           ' run, so the cable names stay unique.
-          pv = New PropertyValue("TELVertKabel" & CStr(counteralt), row("VERT_Kabel").ToString, "Verteilerkabel", Category, "", GetType(String).FullName)
+          pv = New PropertyValue("TELVertKabel" & CStr(kabelCounter), row("VERT_Kabel").ToString, "Verteilerkabel", Category, "", GetType(String).FullName)
           cur_vals.Add(pv.Name, pv)
         End If
 
@@ -158,7 +158,7 @@ Public Class TELDataProvider
         curRKV_ID = RKV_ID
       Next
       'latest
-      PubishReverse(session, cur_vals, RKV_ID)
+      PublishReverse(session, cur_vals, RKV_ID)
 
       session.Sink.PublishInformation("Eigenschaftenfärbung", "FLMan", Nothing, Nothing)
     End If
@@ -173,7 +173,7 @@ Public Class TELDataProvider
   ''' Hands the values to the sink in reverse order, so within this room the last cable comes
   ''' first and the distributor fields come last.
   ''' </summary>
-  Private Sub PubishReverse(session As TORTERIO.BLL.DataProvider.PropertyPublishSession, vals As Dictionary(Of String, PropertyValue), Key As String)
+  Private Sub PublishReverse(session As TORTERIO.BLL.DataProvider.PropertyPublishSession, vals As Dictionary(Of String, PropertyValue), Key As String)
     Dim lstReverse As New List(Of PropertyValue)
     Dim dctReverse As Dictionary(Of String, PropertyValue)
 
