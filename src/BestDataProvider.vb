@@ -91,112 +91,112 @@ Public Class BestDataProvider
     ''' quality and species. The PlanObject column is left for the caller to fill.
     ''' </summary>
     Friend Shared Function GraveRows(session As PropertyPublishSession, GraveIds As List(Of String)) As DataTable
-            Dim DataTable = New DataTable
-            DataTable.Columns.Add("RKV_ID")
-            DataTable.Columns.Add("Kunde")
-            DataTable.Columns.Add("Interessent")
-            DataTable.Columns.Add("Bestatteter")
-            DataTable.Columns.Add("Qualitaet")
-            DataTable.Columns.Add("Baumart")
-            DataTable.Columns.Add("PlanObject", GetType(PlanObject))
-            DataTable.Columns.Add("Restlaufzeit", GetType(TimeSpan))
-            ' MaxValue stays when no linked person row has both DATE_FROM and DATE_TO.
-            DataTable.Columns.Item("Restlaufzeit").DefaultValue = TimeSpan.MaxValue
+        Dim DataTable = New DataTable
+        DataTable.Columns.Add("RKV_ID")
+        DataTable.Columns.Add("Kunde")
+        DataTable.Columns.Add("Interessent")
+        DataTable.Columns.Add("Bestatteter")
+        DataTable.Columns.Add("Qualitaet")
+        DataTable.Columns.Add("Baumart")
+        DataTable.Columns.Add("PlanObject", GetType(PlanObject))
+        DataTable.Columns.Add("Restlaufzeit", GetType(TimeSpan))
+        ' MaxValue stays when no linked person row has both DATE_FROM and DATE_TO.
+        DataTable.Columns.Item("Restlaufzeit").DefaultValue = TimeSpan.MaxValue
 
-            ' Empty defaults give rows with no matching person, or non-tree rows, empty text
-            ' instead of DBNull.
-            DataTable.Columns.Item("Kunde").DefaultValue = ""
-            DataTable.Columns.Item("Interessent").DefaultValue = ""
-            DataTable.Columns.Item("Bestatteter").DefaultValue = ""
-            DataTable.Columns.Item("Qualitaet").DefaultValue = ""
-            DataTable.Columns.Item("Baumart").DefaultValue = ""
+        ' Empty defaults give rows with no matching person, or non-tree rows, empty text
+        ' instead of DBNull.
+        DataTable.Columns.Item("Kunde").DefaultValue = ""
+        DataTable.Columns.Item("Interessent").DefaultValue = ""
+        DataTable.Columns.Item("Bestatteter").DefaultValue = ""
+        DataTable.Columns.Item("Qualitaet").DefaultValue = ""
+        DataTable.Columns.Item("Baumart").DefaultValue = ""
 
-            If GraveIds.Count > 0 Then
-                ' All RKVIDs go in one string, each quoted. For example, A and B become
-                ' 'A','B'.
-                Dim AllPersonsOnGraves = DBlayerBest.SelectPersonForGrab(session.DS, "'" & Join(GraveIds.ToArray(), "','") & "'")
+        If GraveIds.Count > 0 Then
+            ' All RKVIDs go in one string, each quoted. For example, A and B become
+            ' 'A','B'.
+            Dim AllPersonsOnGraves = DBlayerBest.SelectPersonForGrab(session.DS, "'" & Join(GraveIds.ToArray(), "','") & "'")
 
-                ' Groups link rows by ID2 and skips rows whose ID2 is empty. The lookup below
-                ' uses the untrimmed RKVID.
-                Dim GraveIDs_AllPersonsRowsDic = New Dictionary(Of String, List(Of DataRow))
+            ' Groups link rows by ID2 and skips rows whose ID2 is empty. The lookup below
+            ' uses the untrimmed RKVID.
+            Dim GraveIDs_AllPersonsRowsDic = New Dictionary(Of String, List(Of DataRow))
 
-                For Each row As DataRow In AllPersonsOnGraves.Rows
-                    Dim ID2 = row("ID2").ToString
+            For Each row As DataRow In AllPersonsOnGraves.Rows
+                Dim ID2 = row("ID2").ToString
 
-                    If ID2 = String.Empty Then Continue For
+                If ID2 = String.Empty Then Continue For
 
-                    If Not GraveIDs_AllPersonsRowsDic.ContainsKey(ID2) Then GraveIDs_AllPersonsRowsDic.Add(ID2, New List(Of DataRow))
-                    GraveIDs_AllPersonsRowsDic(ID2).Add(row)
-                Next
+                If Not GraveIDs_AllPersonsRowsDic.ContainsKey(ID2) Then GraveIDs_AllPersonsRowsDic.Add(ID2, New List(Of DataRow))
+                GraveIDs_AllPersonsRowsDic(ID2).Add(row)
+            Next
 
-                ' Keyed by PNR. Two rows with the same PNR make ToDictionary throw, and
-                ' nothing is published.
-                Dim AllPersonsDic As Dictionary(Of String, DataRow) = DBlayerBest.SelectAllPersonsForPropertyPublish(session.DS) _
-                .Rows.Cast(Of DataRow)() _
-                .ToDictionary(Function(row As DataRow) CStr(row("PNR")), Function(row As DataRow) row)
+            ' Keyed by PNR. Two rows with the same PNR make ToDictionary throw, and
+            ' nothing is published.
+            Dim AllPersonsDic As Dictionary(Of String, DataRow) = DBlayerBest.SelectAllPersonsForPropertyPublish(session.DS) _
+            .Rows.Cast(Of DataRow)() _
+            .ToDictionary(Function(row As DataRow) CStr(row("PNR")), Function(row As DataRow) row)
 
-                For Each GraveRKVID In GraveIds
-                    ' Quote characters are stripped only for the stored ID and the category
-                    ' parsing.
-                    Dim GraveID = GraveRKVID.Trim("'")
-                    Dim GraveRow = DataTable.NewRow
-                    GraveRow("RKV_ID") = GraveID
-                    If GraveIDs_AllPersonsRowsDic.ContainsKey(GraveRKVID) Then
-                        For Each PersonOnGraveRow In GraveIDs_AllPersonsRowsDic(GraveRKVID)
-                            Dim DateText As String = ""
-                            If Not IsDBNull(PersonOnGraveRow("DATE_FROM")) AndAlso Not IsDBNull(PersonOnGraveRow("DATE_TO")) Then
-                                DateText = ", " & FMCommon.FromX14Date(PersonOnGraveRow("DATE_FROM").ToString).ToString("yyyy.MM.dd") & " - " & FMCommon.FromX14Date(PersonOnGraveRow("DATE_TO").ToString).ToString("yyyy.MM.dd")
-                                ' Remaining term is DATE_TO minus the current time, so it is
-                                ' negative once expired. When several dated rows exist, the
-                                ' last one processed wins.
-                                GraveRow("Restlaufzeit") = FMCommon.FromX14Date(CStr(PersonOnGraveRow("DATE_TO"))) - Now()
-                            End If
+            For Each GraveRKVID In GraveIds
+                ' Quote characters are stripped only for the stored ID and the category
+                ' parsing.
+                Dim GraveID = GraveRKVID.Trim("'")
+                Dim GraveRow = DataTable.NewRow
+                GraveRow("RKV_ID") = GraveID
+                If GraveIDs_AllPersonsRowsDic.ContainsKey(GraveRKVID) Then
+                    For Each PersonOnGraveRow In GraveIDs_AllPersonsRowsDic(GraveRKVID)
+                        Dim DateText As String = ""
+                        If Not IsDBNull(PersonOnGraveRow("DATE_FROM")) AndAlso Not IsDBNull(PersonOnGraveRow("DATE_TO")) Then
+                            DateText = ", " & FMCommon.FromX14Date(PersonOnGraveRow("DATE_FROM").ToString).ToString("yyyy.MM.dd") & " - " & FMCommon.FromX14Date(PersonOnGraveRow("DATE_TO").ToString).ToString("yyyy.MM.dd")
+                            ' Remaining term is DATE_TO minus the current time, so it is
+                            ' negative once expired. When several dated rows exist, the
+                            ' last one processed wins.
+                            GraveRow("Restlaufzeit") = FMCommon.FromX14Date(CStr(PersonOnGraveRow("DATE_TO"))) - Now()
+                        End If
 
-                            ' The last 7 characters of ID1 must equal a PNR. Otherwise the
-                            ' link row is ignored.
-                            Dim PersonID = Right(CStr(PersonOnGraveRow("ID1")), 7)
-                            If AllPersonsDic.ContainsKey(PersonID) Then
-                                Dim Person = AllPersonsDic(PersonID)
-                                ' The last two characters of XID select the list: 40 customer,
-                                ' 50 interested party, 60 buried person. Other values are
-                                ' skipped. Each entry reads "FNAM VNAM, yyyy.MM.dd -
-                                ' yyyy.MM.dd; ", with the date part only when both dates
-                                ' exist.
-                                Select Case Right(PersonOnGraveRow("XID").ToString, 2)
-                                    Case 40
-                                        GraveRow("Kunde") = GraveRow("Kunde") & Person("FNAM") & " " & Person("VNAM") & DateText + "; "
-                                    Case 50
-                                        GraveRow("Interessent") = GraveRow("Interessent") & Person("FNAM") & " " & Person("VNAM") & DateText + "; "
-                                    Case 60
-                                        GraveRow("Bestatteter") = GraveRow("Bestatteter") & Person("FNAM") & " " & Person("VNAM") & DateText + "; "
-                                End Select
-                            End If
-                        Next
-                    End If
-                    ' Only CR and LF are trimmed, so the trailing "; " stays on non-empty
-                    ' lists.
-                    GraveRow("Kunde") = GraveRow("Kunde").ToString.TrimEnd(vbCrLf.ToCharArray)
-                    GraveRow("Interessent") = GraveRow("Interessent").ToString.TrimEnd(vbCrLf.ToCharArray)
-                    GraveRow("Bestatteter") = GraveRow("Bestatteter").ToString.TrimEnd(vbCrLf.ToCharArray)
+                        ' The last 7 characters of ID1 must equal a PNR. Otherwise the
+                        ' link row is ignored.
+                        Dim PersonID = Right(CStr(PersonOnGraveRow("ID1")), 7)
+                        If AllPersonsDic.ContainsKey(PersonID) Then
+                            Dim Person = AllPersonsDic(PersonID)
+                            ' The last two characters of XID select the list: 40 customer,
+                            ' 50 interested party, 60 buried person. Other values are
+                            ' skipped. Each entry reads "FNAM VNAM, yyyy.MM.dd -
+                            ' yyyy.MM.dd; ", with the date part only when both dates
+                            ' exist.
+                            Select Case Right(PersonOnGraveRow("XID").ToString, 2)
+                                Case 40
+                                    GraveRow("Kunde") = GraveRow("Kunde") & Person("FNAM") & " " & Person("VNAM") & DateText + "; "
+                                Case 50
+                                    GraveRow("Interessent") = GraveRow("Interessent") & Person("FNAM") & " " & Person("VNAM") & DateText + "; "
+                                Case 60
+                                    GraveRow("Bestatteter") = GraveRow("Bestatteter") & Person("FNAM") & " " & Person("VNAM") & DateText + "; "
+                            End Select
+                        End If
+                    Next
+                End If
+                ' Only CR and LF are trimmed, so the trailing "; " stays on non-empty
+                ' lists.
+                GraveRow("Kunde") = GraveRow("Kunde").ToString.TrimEnd(vbCrLf.ToCharArray)
+                GraveRow("Interessent") = GraveRow("Interessent").ToString.TrimEnd(vbCrLf.ToCharArray)
+                GraveRow("Bestatteter") = GraveRow("Bestatteter").ToString.TrimEnd(vbCrLf.ToCharArray)
 
-                    ' A third ID part that parses as 2, for example "002", marks a tree plot.
-                    ' Quality and species are then looked up by the first 18 characters, so a
-                    ' tree ID must be at least that long.
-                    Dim KATEG As Integer = 0
-                    Dim IdParts = GraveID.Split("-")
-                    If IdParts.Length > 2 Then
-                        If Integer.TryParse(IdParts(2), KATEG) Then
-                            If KATEG = 2 Then
-                                GraveRow("Qualitaet") = DBlayerBest.SelectBaumQualitaet(session.DS, GraveID.Substring(0, 18))
-                                GraveRow("Baumart") = DBlayerBest.SelectBaumart(session.DS, GraveID.Substring(0, 18))
-                            End If
+                ' A third ID part that parses as 2, for example "002", marks a tree plot.
+                ' Quality and species are then looked up by the first 18 characters, so a
+                ' tree ID must be at least that long.
+                Dim KATEG As Integer = 0
+                Dim IdParts = GraveID.Split("-")
+                If IdParts.Length > 2 Then
+                    If Integer.TryParse(IdParts(2), KATEG) Then
+                        If KATEG = 2 Then
+                            GraveRow("Qualitaet") = DBlayerBest.SelectBaumQualitaet(session.DS, GraveID.Substring(0, 18))
+                            GraveRow("Baumart") = DBlayerBest.SelectBaumart(session.DS, GraveID.Substring(0, 18))
                         End If
                     End If
+                End If
 
-                    DataTable.Rows.Add(GraveRow)
-                Next
-            End If
-            Return DataTable
+                DataTable.Rows.Add(GraveRow)
+            Next
+        End If
+        Return DataTable
     End Function
 
     ''' <summary>
