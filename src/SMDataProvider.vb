@@ -474,12 +474,11 @@ End Sub
    ''' </summary>
    Public Function ReturnVersperrbareList() As List(Of Integer)
        Try
-           Dim Keyfileterstring As String = "51,63,127,4001"
-           Dim filterlist As String() = Keyfileterstring.Split(","c)
+           Dim Keyfilterstring As String = "51,63,127,4001"
+           Dim filterlist As String() = Keyfilterstring.Split(","c)
            Dim Keylist As New List(Of Integer)
            For Each Lstz As String In filterlist
-               Dim valint As Integer = CInt(Lstz)
-               Keylist.Add(valint)
+               Keylist.Add(CInt(Lstz))
            Next
            Return Keylist
 
